@@ -1,0 +1,34 @@
+Option Explicit On
+Option Strict On
+Imports System.Convert
+Imports System.Array
+Imports base
+Imports System.Math
+
+'!
+'! 目标：字节数组。
+'!
+Partial Public Class bytes
+    Inherits memblock(Of Byte)
+    Implements ICloneable
+    Implements IComparable
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+    Public Sub New(ByRef value As Byte())
+        MyBase.New(value)
+    End Sub
+
+    Public Sub New(ByRef value() As Byte, index As Integer, length As Integer)
+        MyBase.New(value, index, length)
+    End Sub
+
+    ''' <summary>
+    ''' Overridden so that Clone returns a bytes instance instead of a plain memblock.
+    ''' </summary>
+    Protected Friend Overrides Function CloneImpl() As Object
+        Dim temp As bytes = Nothing : temp = Me
+        Return (New bytes(temp))
+    End Function
+End Class

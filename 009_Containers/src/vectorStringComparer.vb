@@ -1,0 +1,195 @@
+''' <summary>
+''' Compares rows held as vector(Of String). Factors are tried in order, and the first one that
+''' separates two rows decides.
+''' </summary>
+Public Class vectorStringComparer
+    Implements IComparer
+#Region "Support"
+    Public Const typeSupport As String = "nsu"
+#End Region
+#Region "Class"
+    Friend Class sortMethodDefine
+        Friend Const number As Char = "n"c
+        Friend Const [string] As Char = "s"c
+        Friend Const utf8 As Char = "u"c
+    End Class
+#End Region
+    Friend Class factorDefine
+        Implements ICloneable
+#Region "Datas"
+        Friend columnIndex As Int32
+        Friend ascend As Boolean
+        Friend sortMethod As Char
+#End Region
+#Region "Methods"
+        Public Function Clone() As Object Implements System.ICloneable.Clone
+            Dim d As New factorDefine
+            d.columnIndex = columnIndex
+            d.ascend = ascend
+            d.sortMethod = sortMethod
+            Return d
+        End Function
+#End Region
+    End Class
+#Region "Members"
+    Friend factors As vector(Of factorDefine) = Nothing
+#End Region
+#Region "Internal methods"
+    ''' <summary>
+    ''' Examples: "-n2" sorts descending, numerically, on column 2. "3" sorts ascending, as text, on
+    ''' column 3. Method letters are accepted in either case.
+    ''' </summary>
+    Friend Function parseFactor(ByRef factor As String) As Boolean
+        Dim ret As Boolean = True
+        Dim factorDefine As New factorDefine
+        Dim i, factorLength As Int32
+        'Factor define: [+|-][s|n|u]<columnIndex>
+        factorLength = strlen(factor)
+        If isemptystring(factor) Then
+            ret = False
+            GoTo ending
+        End If
+        i = 0
+        'Ascend
+        If factor(i) = "+"c Then
+            factorDefine.ascend = True
+            i += 1
+        ElseIf factor(i) = "-"c Then
+            factorDefine.ascend = False
+            i += 1
+        Else
+            factorDefine.ascend = True
+        End If
+        'Sort method
+        If i < factorLength Then
+            Select Case Char.ToLower(factor(i))
+                Case "s"c
+                    factorDefine.sortMethod = "s"c
+                    i += 1
+                Case "n"c
+                    factorDefine.sortMethod = "n"c
+                    i += 1
+                Case "u"c
+                    factorDefine.sortMethod = "u"c
+                    i += 1
+                Case Else
+                    factorDefine.sortMethod = "s"c
+            End Select
+            'Column index
+            factorDefine.columnIndex = Convert.ToInt32(strright(factor, factorLength - i))
+        Else
+            ret = False
+        End If
+        'Append
+        factors.push_back(factorDefine)
+ending:
+        Return ret
+    End Function
+#End Region
+#Region "Interfaces"
+    ''' <summary>
+    ''' Replaces any earlier factors. A failing factor makes the result False, but the remaining
+    ''' factors are still parsed.
+    ''' </summary>
+    Public Function initial(ByRef factors As vector(Of String)) As Boolean
+        Dim ret As Boolean = True
+        If Me.factors Is Nothing Then
+            Me.factors = New vector(Of factorDefine)
+        Else
+            Me.factors.clear()
+        End If
+        If factors Is Nothing = False Then
+            For i As Int32 = 0 To factors.size() - 1
+                If parseFactor(factors(i)) = False Then
+                    ret = False
+                End If
+            Next
+        End If
+        Return ret
+    End Function
+    Friend Function comparelite(ByRef x As vector(Of String), ByRef y As vector(Of String), ByRef factor As factorDefine) As Int32
+        Dim ret As Int32
+        'Check
+        If (x Is Nothing = False) AndAlso _
+           (y Is Nothing = False) AndAlso _
+           (factor Is Nothing = False) AndAlso _
+           factor.columnIndex < x.size() AndAlso _
+           factor.columnIndex < y.size() Then
+        Else
+            ' A missing row or factor, or a column past the end of either row, counts as equal, so
+            ' the next factor decides.
+            ret = 0
+            GoTo ending
+        End If
+        Select Case factor.sortMethod
+            Case "n"c
+                Dim xValue As Double = Convert.ToDouble(x(factor.columnIndex))
+                Dim yValue As Double = Convert.ToDouble(y(factor.columnIndex))
+                If xValue > yValue Then
+                    ret = 1
+                ElseIf xValue < yValue Then
+                    ret = -1
+                Else
+                    ret = 0
+                End If
+            Case "u"c
+                Dim xUtf8, yUtf8 As bytes
+                xUtf8 = Nothing
+                yUtf8 = Nothing
+                ' Compares the UTF-8 encodings of the two fields rather than the strings
+                ' themselves.
+                xUtf8 = New bytes(encoding.encoding.utf8.GetBytes(x(factor.columnIndex)))
+                yUtf8 = New bytes(encoding.encoding.utf8.GetBytes(y(factor.columnIndex)))
+                ret = xUtf8.CompareTo(yUtf8)
+            Case Else
+                Dim xValue As String = x(factor.columnIndex)
+                Dim yValue As String = y(factor.columnIndex)
+                ' The string operators follow the Option Compare setting in effect.
+                If xValue > yValue Then
+                    ret = 1
+                ElseIf xValue < yValue Then
+                    ret = -1
+                Else
+                    ret = 0
+                End If
+        End Select
+        ' Descending order only flips the sign, e.g. 1 becomes -1.
+        If factor.ascend = False Then
+            ret = -ret
+        End If
+ending:
+        Return ret
+    End Function
+    Public Function Compare(ByVal x As Object, ByVal y As Object) As Int32 Implements IComparer.Compare
+        On Error Resume Next
+        Dim ret, retTemp As Int32
+        Dim xVector, yVector As vector(Of String)
+        ' Preset to Nothing so that, with errors resumed, an object that is not a vector(Of
+        ' String) leaves the variable Nothing and the pair compares as 0.
+        xVector = Nothing
+        yVector = Nothing
+        xVector = x
+        yVector = y
+        If (xVector Is Nothing = False) And (yVector Is Nothing = False) And factors Is Nothing = False Then
+            For i As Int32 = 0 To factors.size() - 1
+                retTemp = comparelite(xVector, yVector, factors(i))
+                ret = retTemp
+                ' A nonzero result ends the loop. If every factor ties, the result is 0.
+                If ret Then
+                    Exit For
+                End If
+            Next
+            Compare = ret
+        End If
+    End Function
+    ''' <summary>
+    ''' Without factors, every pair compares as 0 until initial is called.
+    ''' </summary>
+    Public Sub New(Optional ByRef factors As vector(Of String) = Nothing)
+        Me.factors = Nothing
+        If factors Is Nothing = False Then
+            initial(factors)
+        End If
+    End Sub
+#End Region
+End Class

@@ -1,0 +1,4 @@
+Partial Public Module ___dbc2sbc___
+
+
+End Module

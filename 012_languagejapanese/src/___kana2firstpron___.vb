@@ -1,0 +1,4 @@
+Partial Public Module ___kana2firstpron___
+
+
+End Module

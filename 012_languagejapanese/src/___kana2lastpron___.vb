@@ -1,0 +1,3 @@
+Partial Public Module ___kana2lastpron___
+
+End Module

@@ -1,0 +1,4 @@
+Partial Public Module ___kana2onlypron___
+
+
+End Module

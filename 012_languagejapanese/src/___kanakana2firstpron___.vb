@@ -1,0 +1,4 @@
+Partial Public Module ___kanakana2firstpron___
+
+
+End Module

@@ -1,0 +1,4 @@
+Partial Public Module ___kanakana2pron___
+
+
+End Module

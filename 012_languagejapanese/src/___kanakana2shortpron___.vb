@@ -1,0 +1,4 @@
+Partial Public Module ___kanakana2shortpron___
+
+
+End Module

@@ -1,0 +1,27 @@
+Option Strict On
+Option Explicit On 
+
+Imports IFELib
+
+Public Module ___pron2norm___
+
+    Friend ife As IFEClass = Nothing
+    Public Function pron2norm(ByRef str As String) As String
+        Dim res As String = Nothing
+
+        ' The engine is created on the first call and reused afterwards.
+        If ife Is Nothing Then
+            ife = New IFEClass()
+            Dim r As Boolean = ife.Initialize()
+            ' The result stays Nothing if initialization fails.
+            If r Then
+                res = ife.pronToNormal(str)
+            End If
+        Else
+            res = ife.pronToNormal(str)
+        End If
+
+        Return res
+    End Function
+
+End Module

@@ -1,0 +1,4 @@
+Partial Public Module ___sbc2dbc___
+
+
+End Module
