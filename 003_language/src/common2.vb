@@ -112,7 +112,7 @@ Public Module common2
             ' The jump of 1 reports the caller of assert rather than assert itself.
             ' Application.Exit returns to the caller, so code after a failed assert still runs.
             If msg Is Nothing = False Then raiseError(msg, errorHandle.errorType.critical, Nothing, False, 1)
-            Application.Exit()
+            Windows.Forms.Application.Exit()
         End If
     End Sub
 End Module

@@ -101,7 +101,7 @@ public class procEnvHandle
                 newValue = strmid(oneline, setenvPrefixLen + 1)
                 kickNewlineChar(newValue)
                 
-                call strsepar(newValue, " ", cmdArr, """", false, true)
+                call common.strsepar(newValue, " ", cmdArr, """", false, true)
                 if cmdArr.size() = 2 then
                     envvar = std.pair.make_pair(of string, string)(cmdArr.data(0), cmdArr.data(1))
                     raiseEvent environmentChanged(envvar)

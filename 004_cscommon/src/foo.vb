@@ -20,7 +20,7 @@ Public Class envmgr
     End Function
 
     Public Sub setenv(ByRef name As String, ByRef value As String)
-        _env.set_data(name, value)
+        _env.data(name) = value
     End Sub
 
     Public ReadOnly Property envs() As map(Of String, String)

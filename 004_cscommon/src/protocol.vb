@@ -132,7 +132,7 @@ Public Class protocol
             assert(ok, msg)
 
             For i As Integer = 0 To props.size() - 1
-                ok = transdata.insert(packline(props.get_data(i).first, props.get_data(i).second))
+                ok = transdata.insert(packline(props.data(i).first, props.data(i).second))
                 msg = "transdata.insert() returns fail."
                 assert(ok, msg)
             Next

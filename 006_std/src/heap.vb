@@ -73,6 +73,57 @@ Partial Public Class heap(Of valueType As IComparable)
             Return False
         End If
     End Function
+
+    ''' <summary>
+    ''' Moves the element toward the root while it is strictly smaller than its parent. Returns the
+    ''' slot where it ends, or npos for an invalid index. An equal parent stops the move.
+    ''' </summary>
+    Protected Friend Function up(ByVal index As Integer) As Integer
+        If Not availableIndex(index) Then Return npos
+        Dim fatherIndex As Integer = npos
+        While True
+            fatherIndex = father(index)
+            If Not availableIndex(fatherIndex) Then
+                Exit While
+            End If
+            '如果孩子大于等于父亲则完成移动
+            If Me._data(index).CompareTo(Me._data(fatherIndex)) >= 0 Then
+                Exit While
+            End If
+            swap(index, fatherIndex)
+            index = fatherIndex
+        End While
+        Return index
+    End Function
+
+    ''' <summary>
+    ''' Sinks the element below any smaller child and returns its final slot, or npos for an invalid
+    ''' index. On a tie the left child is chosen.
+    ''' </summary>
+    Protected Friend Function down(ByVal index As Integer) As Integer
+        If Not availableIndex(index) Then Return npos
+        Dim swapIndex As Integer
+        Dim leftChildIndex As Integer
+        Dim rightChildIndex As Integer
+        While True
+            swapIndex = index
+            leftChildIndex = leftChild(index)
+            rightChildIndex = rightChild(index)
+            If availableIndex(leftChildIndex) AndAlso _
+               Me._data(leftChildIndex).CompareTo(Me._data(swapIndex)) < 0 Then
+                swapIndex = leftChildIndex
+            End If
+            If availableIndex(rightChildIndex) AndAlso _
+               Me._data(rightChildIndex).CompareTo(Me._data(swapIndex)) < 0 Then
+                swapIndex = rightChildIndex
+            End If
+            '如果孩子都不小于父亲则完成移动
+            If swapIndex = index Then Exit While
+            swap(index, swapIndex)
+            index = swapIndex
+        End While
+        Return index
+    End Function
 #End Region
 
 #Region "公用函数"

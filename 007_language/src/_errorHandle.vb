@@ -118,10 +118,10 @@ End Module
 Namespace errorHandle
     Public Module errorHandle
         ''' <summary>
-        ''' Order matches errorType values 0 to 4: application a, critical c, exclamation e,
-        ''' information i, system s.
+        ''' Order matches errorType values 0 to 9: application a, critical c, exclamation e,
+        ''' information i, system s, other o, warning w, general g, exception x, unsupported u.
         ''' </summary>
-        Public Const errorTypeChar As String = "aceis"
+        Public Const errorTypeChar As String = "aceisowgxu"
         Public Const seperator As String = ", "
         Public Const fileNameSuffix As String = ".errorHandle.log"
         '文件流
@@ -165,6 +165,7 @@ Namespace errorHandle
     Public Enum displayMode As Integer
         console = 0
         msgbox = 1
+        silent = 2
     End Enum
 
     Public Enum errorType As Integer
@@ -174,5 +175,9 @@ Namespace errorHandle
         information = 3
         system = 4
         other = 5
+        warning = 6
+        general = 7
+        exception = 8
+        unsupported = 9
     End Enum
 End Namespace

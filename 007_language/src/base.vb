@@ -1498,7 +1498,7 @@ Partial Public Module base
         Dim stream As IO.Stream
         If oper IsNot Nothing Then
             If TypeOf oper Is IO.StreamWriter Then
-                With DirectCast(oper, IO.StreamWriter)
+                With DirectCast(CObj(oper), IO.StreamWriter)
                     stream = .BaseStream
                     ' The writer is flushed before Close so that buffered text reaches the base
                     ' stream.
@@ -1511,7 +1511,7 @@ Partial Public Module base
                 End With
                 r = True
             ElseIf TypeOf oper Is IO.StreamReader Then
-                With DirectCast(oper, IO.StreamReader)
+                With DirectCast(CObj(oper), IO.StreamReader)
                     stream = .BaseStream
                     .Close()
                     stream.Close()
@@ -1559,6 +1559,28 @@ Partial Public Module base
         ' referenced.
         ReDim M(-1, -1)
         Return r
+    End Function
+
+    ''' <summary>
+    ''' levenshtein 距离算法，M 返回填好的距离表，M(i, j) 是 s1 的前 i 个元素到 s2 的前 j 个元素的距离
+    ''' </summary>
+    Public Function levenshtein(Of t As IComparable)(ByRef s1() As t, ByRef s2() As t, ByRef M(,) As Integer) As Integer
+        Dim n1 As Integer = If(s1 Is Nothing, 0, s1.Length)
+        Dim n2 As Integer = If(s2 Is Nothing, 0, s2.Length)
+        ReDim M(n1, n2)
+        For i As Integer = 0 To n1
+            M(i, 0) = i
+        Next
+        For j As Integer = 0 To n2
+            M(0, j) = j
+        Next
+        For i As Integer = 1 To n1
+            For j As Integer = 1 To n2
+                M(i, j) = min(min(M(i - 1, j), M(i, j - 1)) + 1, _
+                              M(i - 1, j - 1) + If(s1(i - 1).CompareTo(s2(j - 1)) = 0, 0, 1))
+            Next
+        Next
+        Return M(n1, n2)
     End Function
 
     ''' <summary>

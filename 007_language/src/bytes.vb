@@ -24,6 +24,10 @@ Partial Public Class bytes
         MyBase.New(value, index, length)
     End Sub
 
+    Public Sub New(ByRef value As bytes)
+        MyBase.New(CType(value, memblock(Of Byte)))
+    End Sub
+
     ''' <summary>
     ''' Overridden so that Clone returns a bytes instance instead of a plain memblock.
     ''' </summary>

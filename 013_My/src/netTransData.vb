@@ -109,7 +109,7 @@ Public Class netTransData
     ''' Stores the UTF-8 text of ToString, not a binary form, so 42 becomes the two bytes of "42".
     ''' </summary>
     Public Function insert(Of valueT As IConvertible)(ByRef value As valueT) As Boolean
-        Dim buff As New bytes(Encoding.UTF8.GetBytes(value.ToString()))
+        Dim buff As New bytes(Encoding.UTF8.GetBytes(CObj(value).ToString()))
         Return insert(buff)
     End Function
 

@@ -26,7 +26,7 @@ Public Class easyIME
 
     Do While sr.EndOfStream = False
         item = sr.ReadLine
-        strsepar(item, vbTab, entity)
+        common.strsepar(item, vbTab, entity)
         if entity.size = 2
             trie.insert(encoding.encoding.unicode.GetBytes(entity.data(0)), entity.data(1))
         End If
