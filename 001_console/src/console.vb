@@ -128,7 +128,7 @@ End Class
 
 #Region "server"
 Friend Class cserver
-    Protected Friend WithEvents [server] As nettalk.tcpServer
+    Protected Friend WithEvents [server] As tcpServer
 
 #Region "Default event handler"
     Public Sub serverAngel()
@@ -144,8 +144,8 @@ Friend Class cserver
         Return True
     End Function
     Public Sub start()
-        Me.server = New nettalk.tcpServer
-        Me.server = New nettalk.tcpServer
+        Me.server = New tcpServer
+        Me.server = New tcpServer
         Me.server.port = Me._owner.port()
         Dim serverThread As New System.Threading.Thread(AddressOf Me.serverAngel)
         serverThread.Start()
@@ -258,7 +258,7 @@ Friend Class cserver
         End If
         Return True
     End Function
-    Protected Friend Sub server_receiveEx(ByRef handle As nettalk.tcpServer.talkHandle, ByVal firstConnect As Boolean) Handles server.receiveEx
+    Protected Friend Sub server_receiveEx(ByRef handle As tcpServer.talkHandle, ByVal firstConnect As Boolean) Handles server.receiveEx
         cscommon.protocol.handleevents(handle, AddressOf Me.handleevents, firstConnect)
     End Sub
 #End Region
