@@ -4,10 +4,10 @@ Public Module japanese
     ''' The sbc names hold the full-width katakana forms and the dbc names the half-width forms. The
     ''' is* checks below accept either form.
     ''' </summary>
-    Friend _sbckatalong As Char = common.hextochar("0x30fc")  '「ー」
-    Friend _dbckatalong As Char = common.hextochar("0xff70")  '「ｰ」
-    Friend _sbckatadakuon As Char = common.hextochar("0x30c3")  '「ッ」
-    Friend _dbckatadakuon As Char = common.hextochar("0xff6f")    '「ｯ」
+    Friend _sbckatalong As Char = base.hextochar("0x30fc")  '「ー」
+    Friend _dbckatalong As Char = base.hextochar("0xff70")  '「ｰ」
+    Friend _sbckatadakuon As Char = base.hextochar("0x30c3")  '「ッ」
+    Friend _dbckatadakuon As Char = base.hextochar("0xff6f")    '「ｯ」
 
     Public Function sbckatalong() As Char
         Return _sbckatalong
@@ -26,14 +26,14 @@ Public Module japanese
     End Function
 
     Public Function iskatalong(ByVal c As Char) As Boolean
-        If strsame(c, _sbckatalong, True) OrElse strsame(c, _dbckatalong, True) Then
+        If strsame(CStr(c), CStr(_sbckatalong), True) OrElse strsame(CStr(c), CStr(_dbckatalong), True) Then
             Return True
         End If
         Return False
     End Function
 
     Public Function iskatadakuon(ByVal c As Char) As Boolean
-        If strsame(c, _sbckatadakuon, True) OrElse strsame(c, _dbckatadakuon, True) Then
+        If strsame(CStr(c), CStr(_sbckatadakuon), True) OrElse strsame(CStr(c), CStr(_dbckatadakuon), True) Then
             Return True
         End If
         Return False
