@@ -1500,11 +1500,11 @@ Partial Public Module base
             If TypeOf oper Is IO.StreamWriter Then
                 With DirectCast(CObj(oper), IO.StreamWriter)
                     stream = .BaseStream
-                    ' The writer is flushed before Close so that buffered text reaches the base
-                    ' stream.
+                    ' The writer and its base stream are flushed before Close (a closed stream
+                    ' cannot be flushed) so that buffered text reaches the file.
                     .Flush()
-                    .Close()
                     stream.Flush()
+                    .Close()
                     stream.Close()
                     .Dispose()
                     stream.Dispose()

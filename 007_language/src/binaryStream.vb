@@ -71,12 +71,15 @@ Public Class binaryStream
                 ReDim buffer(count - 1)
             End If
             For i = 0 To count - 1
-                FileGet(Me.filepoint, b, offset + i)
-                If EOF(Me.filepoint) Then
+                ' The file is read from the stream's position; record numbers count from 1.
+                If Me.offset + i >= LOF(Me.filepoint) Then
                     Exit For
                 End If
+                FileGet(Me.filepoint, b, Me.offset + i + 1)
+                buffer(offset + i) = b
             Next
             re = i
+            Me.offset += re
         Else
             re = 0
         End If

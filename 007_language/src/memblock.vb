@@ -106,9 +106,9 @@ Public Class memblock(Of valueT As IComparable)
 
     '! 合并并向左边的memblock填充右边数组中的数据
     Public Shared Operator +(ByVal left As memblock(Of valueT), ByVal right As valueT()) As memblock(Of valueT)
-        Dim leftlen As Integer = left.data.Length
+        Dim leftlen As Integer = left.size
         If Not left Is Nothing And Not right Is Nothing Then
-            ReDim Preserve left.data(left.data.Length + right.Length - 1)
+            ReDim Preserve left.data(leftlen + right.Length - 1)
             Array.Copy(right, 0, left.data, leftlen, right.Length)
         End If
         Return left
