@@ -163,4 +163,56 @@ Public Class LanguageTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub textRulesAtTheEdges()
+        Check.Equal("ab", strmid("abc", -1, 2)) : Check.Equal("", strmid("abc", 1, -2)) : Check.Equal("", strmid("abc", 5))
+        Check.Null(strleft(Nothing, 2)) : Check.Equal("", strright("abc", 0))
+        Check.Equal("a", kickBetween("a(b", "(", ")"))
+        Check.Equal("1024B {1024}", memorySizeDisplay(1024)) : Check.Equal("1.5KB", memorySizeDisplay(1536, ""))
+        Check.Null(strcombine(New String() {}, ","))
+        Dim s As String = "  "
+        Check.False(kickLeftRightBlank(s)) : Check.Equal("", s)
+        s = "abc" : Check.False(strrplc(s, 5, "x")) : Check.True(strrplc(s, 3, "d")) : Check.Equal("abcd", s)
+        Check.False(kickChars(s, "")) : Check.True(strsame(Nothing, ""))
+        Dim back As String = Nothing
+        Check.True(convertStringBack("a\qb", back)) : Check.Equal("ab", back)
+        Check.False(convertString(Nothing, back))
+        Check.Equal(2, levenshtein(Nothing, "ab".ToCharArray()))
+    End Sub
+
+    <Fact>
+    Public Sub errorTypeCharsAndAssert()
+        Dim seen As New HashSet(Of Char)
+        For Each t As errorHandle.errorType In [Enum].GetValues(GetType(errorHandle.errorType))
+            Dim msg As String = "m"
+            raiseError(errorHandle.displayMode.silent, msg, t, "z"c)
+            Check.Equal(If(t = errorHandle.errorType.other, "z"c, errorHandle.errorHandle.errorTypeChar(t)), msg(0))
+            Check.True(seen.Add(errorHandle.errorHandle.errorTypeChar(t)))
+        Next
+        Dim oldMode = errorHandle.errorHandle.mode
+        errorHandle.errorHandle.mode = errorHandle.displayMode.silent
+        Try
+            Dim a As String = Nothing, b As String = "kept"
+            base.assert(False, a) : base.assert(True, b)
+            Check.StartsWith("c, ", a) : Check.Contains("assert failed", a) : Check.Equal("kept", b)
+        Finally
+            errorHandle.errorHandle.mode = oldMode
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub streamAndBlockErrorPaths()
+        Dim b As bytes = Nothing, nostream As IO.Stream = Nothing
+        Check.Equal(-1L, readStream(nostream, b, 1)) : Check.False(closestream(nostream))
+        Dim dst As IO.Stream = New MemoryStream()
+        dst.Write(New Byte() {9, 9, 9}, 0, 3)
+        Check.Equal(-1L, writeStream(dst, b, 1))
+        Check.True(writeStream(dst, New bytes(New Byte() {1})))
+        Check.Equal(New Byte() {1, 9, 9}, DirectCast(dst, MemoryStream).ToArray())
+        Dim m As New memblock(Of Byte)(New Byte() {1})
+        m.copy(CType(Nothing, Byte())) : m(3) = 7 : Check.Equal(New Byte() {1}, m.data)
+        m.clear() : Check.Equal(0, m.size)
+        m += New Byte() {2} : Check.Equal(New Byte() {2}, m.data)
+    End Sub
+
 End Class

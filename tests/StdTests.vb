@@ -125,4 +125,74 @@ Public Class StdTests
         Check.Equal(0UL, f.size)
     End Sub
 
+    <Fact>
+    Public Sub circleRules()
+        Dim c As New std.circle(Of Integer)(3)
+        Dim x As Integer() = Nothing
+        Check.True(c.pop_front(x)) : Check.Empty(x)
+        Check.False(c.push_back(New Integer() {1, 2, 3, 4}, 0, -1, True))
+        Check.True(c.push_back(New Integer() {9, 1, 2, 9}, 1, 2))
+        Check.False(c.pop_front(x, 0, 3)) : Check.Equal(2, c(0))
+        x = New Integer() {7}
+        Check.True(c.pop_front(x, 1, 1)) : Check.Equal(New Integer() {7, 1}, x)
+        Check.True(c.push_back(New Integer() {3, 4}))
+        c(2) = 5
+        Check.True(c.pop_front(x)) : Check.Equal(New Integer() {5, 3, 4}, x)
+    End Sub
+
+    <Fact>
+    Public Sub clonesAreIndependent()
+        Dim m As New std.map(Of String, Integer)
+        m("a") = 1 : m("b") = 2
+        Dim m2 = DirectCast(m.Clone(), std.map(Of String, Integer))
+        m2("a") = 5 : m2.erase("b")
+        Check.Equal(1, m2.size()) : Check.Equal(1, m.find("a").value()) : Check.Equal(2, m.size())
+        Dim v As New std.vector(Of Integer)
+        v.push_back(1)
+        Dim v2 = DirectCast(v.Clone(), std.vector(Of Integer))
+        v2(0) = 2 : Check.Equal(1, v(0))
+        Dim t As New std.trie(Of Char, Integer)(language.CJKShare.trieSolution.charCount, AddressOf language.CJKShare.trieSolution.charToIndex)
+        t.insert("ab".ToCharArray(), 1)
+        Dim t2 = DirectCast(t.Clone(), std.trie(Of Char, Integer))
+        t2.insert("ab".ToCharArray(), 2)
+        Check.Equal(1, t.find("ab".ToCharArray()).value) : Check.Equal(2, t2.find("ab".ToCharArray()).value)
+    End Sub
+
+    <Fact>
+    Public Sub emptyAndBadIndexPaths()
+        Dim h As New std.heap(Of Integer), x As Integer
+        Check.Equal(std.heap(Of Integer).npos, h.pop(x)) : Check.Equal(std.heap(Of Integer).npos, h.update(0, 1))
+        Dim v As New std.vector(Of String)
+        Check.False(v.pop_back()) : Check.False(v.take(0, Nothing)) : Check.Null(v(0))
+        Dim d As New std.deque(Of Integer)
+        d.pop_front() : Check.Equal(0, d.size()) : Check.Null(d.insert(0, 1))
+        d.push_back(1) : d.push_back(2)
+        Dim n As std.deque(Of Integer).node = d.front
+        d.erase(n) : Check.Equal(2, n.data) : Check.Equal(1, d.size())
+        Dim f As New threadsafe.fifobuff(Of Byte), b As memblock(Of Byte) = Nothing
+        Check.True(f.pop(b, 0)) : Check.Equal(0, b.size)
+    End Sub
+
+    <Fact>
+    Public Sub xtreeEraseKeepsOrder()
+        Dim s As New std.set(Of Integer)
+        For Each i As Integer In {50, 30, 70, 20, 40, 60, 80, 35} : s.insert(i) : Next
+        Check.True(s.erase(30)) : Check.True(s.erase(50))
+        Dim got As New List(Of Integer)
+        For i As Integer = 0 To s.size() - 1 : got.Add(s(i)) : Next
+        Check.Equal({20, 35, 40, 60, 70, 80}, got)
+        Check.Null(s.begin() - 1) : Check.Equal(80, CType(s.begin() + 5, std.set(Of Integer).node).key())
+    End Sub
+
+    <Fact>
+    Public Sub comparerFactorRules()
+        Dim c As New std.vectorStringComparer()
+        Check.Equal(0, c.Compare(row("a"), row("b")))
+        Check.False(c.initial(row("u0", "+")))
+        Check.True(c.Compare(row("Ａ"), row(ChrW(&HD83D) & ChrW(&HDE00))) < 0)
+        Check.True(c.initial(row("-1")))
+        Check.True(c.Compare(row("x", "a"), row("x", "b")) > 0)
+        Check.Equal(0, c.Compare(row("x"), row("y")))
+    End Sub
+
 End Class

@@ -97,12 +97,12 @@ Public Class circle(Of t)
     End Function
 
     ''' <summary>
-    ''' 先頭から len 個を取りだし data(start) から置く、len = -1 は全部。data は start + len の長さになる。
-    ''' 足りない時は何も取らない
+    ''' 先頭から len 個を取りだし data(start) から置く、len = -1 は全部（空なら 0 個、waitIfEmpty なら届くまで待つ）。
+    ''' data は start + len の長さになる。足りない時は何も取らない
     ''' </summary>
     Public Function pop_front(ByRef data() As t, Optional ByVal start As Long = 0, Optional ByVal len As Long = -1, Optional ByVal waitIfEmpty As Boolean = False) As Boolean
         If start < 0 OrElse len < -1 Then Return False
-        While empty() OrElse Not haveSize(len)
+        While If(len = -1, waitIfEmpty AndAlso empty(), Not haveSize(len))
             If Not waitIfEmpty Then Return False
             Threading.Thread.Sleep(waittime)
         End While

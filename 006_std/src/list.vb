@@ -355,7 +355,9 @@ Public Class trie(Of keyT As IConvertible, valueT)
 		Dim i As Integer
 
 		If Not source Is Nothing Then
-			copy(dest, source)
+			' A new node per source node (base.copy would only share the node, which is not ICloneable).
+			dest = New node(childCount) With {.hasValue = source.hasValue, ._length = source._length}
+			copy(dest.value, source.value)
 			For i = 0 To childCount - 1
 				If Not source.child(i) Is Nothing Then copyNode(dest.child(i), source.child(i))
 			Next

@@ -191,6 +191,7 @@ Public Class map(Of keyType As IComparable, valueType)
             obj.root = DirectCast(Me.root.Clone, map(Of keyType, valueType).node)
             '倾向于直接拷贝
             xtree(Of keyType).copy(obj.root, Me.root)
+            obj.nodeCount = Me.nodeCount
         End If
         Return obj
     End Function
