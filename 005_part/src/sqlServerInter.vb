@@ -123,11 +123,12 @@ Implements dataInter
             affectRow = 0
             If available() Then
                 affectRow = _command.ExecuteNonQuery()
+                ' Under On Error Resume Next a failed statement only sets Err.
+                execute = (Err.Number = 0)
                 ' Logs the statement, truncated to displayRange, together with the reported row
                 ' count.
                 raiseError("run command on SQLServer, cmd = """ & _command.CommandText.Substring(0, min(_command.CommandText.Length, displayRange)) & _
-                           """, affectRow = " & affectRow.ToString, errorHandle.errorType.err_inform)
-                execute = True
+                           """, affectRow = " & affectRow.ToString, errorHandle.errorType.information)
             Else
                 execute = False
             End If
@@ -137,6 +138,20 @@ Implements dataInter
             clear()
 
         End Function
+
+        ''' <summary>
+        ''' A NULL cell becomes the empty value of its column's type: "" for text, the zero value for
+        ''' a value type. Other cells, and NULLs of other reference types, stay as they are.
+        ''' </summary>
+        Shared Sub checkDBNull(ByRef value As Object, ByVal fieldType As Type)
+            If Convert.IsDBNull(value) Then
+                If fieldType Is GetType(String) Then
+                    value = emptyString
+                ElseIf fieldType.IsValueType Then
+                    value = Activator.CreateInstance(fieldType)
+                End If
+            End If
+        End Sub
 
         Function query(ByRef table As DataTable) As Boolean
 
@@ -181,14 +196,14 @@ Implements dataInter
                     ' The reader is closed before clear() resets the shared command.
                     reader.Close()
                     raiseError("run query on SQLServer, cmd = """ & _command.CommandText.Substring(0, min(_command.CommandText.Length, displayRange)) & _
-                                         """, returnRow = " & table.Rows.Count.ToString, errorHandle.errorType.err_inform)
+                                         """, returnRow = " & table.Rows.Count.ToString, errorHandle.errorType.information)
                     query = True
                 Else
-                    raiseError("run query on SQLServer failed, cmd = """ & _command.CommandText.Substring(0, min(_command.CommandText.Length, displayRange)) & """", errorHandle.errorType.err_warning)
+                    raiseError("run query on SQLServer failed, cmd = """ & _command.CommandText.Substring(0, min(_command.CommandText.Length, displayRange)) & """", errorHandle.errorType.warning)
                     query = False
                 End If
             Else
-                raiseError("SQLServer connection is not available now, command failed, cmd = """ & _command.CommandText.Substring(0, min(_command.CommandText.Length, displayRange)) & """", errorHandle.errorType.err_warning)
+                raiseError("SQLServer connection is not available now, command failed, cmd = """ & _command.CommandText.Substring(0, min(_command.CommandText.Length, displayRange)) & """", errorHandle.errorType.warning)
                 query = False
             End If
 
