@@ -304,9 +304,10 @@ Public Class protocol
 
     ' all things related to specialKeys
     Public Shared Function isTerminateKey(ByRef e As System.Windows.Forms.KeyEventArgs) As Boolean
-        ' Ctrl+Q counts even when Alt or Shift is also held.
+        ' Ctrl+Q counts even when Alt or Shift is also held. KeyCode, not KeyValue: Mono's KeyValue keeps the
+        ' modifier bits.
         Return (e.Control AndAlso _
-                    e.KeyValue = System.Windows.Forms.Keys.Q)
+                    e.KeyCode = System.Windows.Forms.Keys.Q)
     End Function
 
     Public Shared Function isSpecialKey(ByRef e As System.Windows.Forms.KeyEventArgs) As Boolean
@@ -322,7 +323,7 @@ Public Class protocol
 
     ''' <summary>
     ''' The layout is the prefix, then modifier tags in the fixed order CTRL, ALT, SHIFT, then the
-    ''' key character in brackets. Ctrl+Q (KeyValue 81) gives prefix &amp; "^CTRL^[Q]".
+    ''' key character in brackets. Ctrl+Q (KeyCode 81) gives prefix &amp; "^CTRL^[Q]".
     ''' </summary>
     Public Shared Function packSpecialKey(ByRef e As System.Windows.Forms.KeyEventArgs) As String
         Dim s As String = specialKeys.prefix
@@ -337,7 +338,7 @@ Public Class protocol
             s = s & specialKeys.shift
         End If
 
-        s = s & "[" & Convert.ToChar(e.KeyValue) & "]"
+        s = s & "[" & Convert.ToChar(CInt(e.KeyCode)) & "]"
 
         Return (s)
     End Function
