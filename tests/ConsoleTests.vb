@@ -14,7 +14,11 @@ Public Class ConsoleProgram
         ui.Start()
         Dim t0 = Now
         While Now - t0 < TimeSpan.FromSeconds(20)
-            If form() IsNot Nothing AndAlso form.IsHandleCreated AndAlso request("getenv", "envname", "retry_times") IsNot Nothing Then Exit While
+            If form() IsNot Nothing AndAlso form.server.server IsNot Nothing AndAlso form.IsHandleCreated Then
+                ' Connections wait this long for data, and so does stopping the server at the end.
+                form.server.server.holdTime = 1000
+                If request("getenv", "envname", "retry_times") IsNot Nothing Then Exit While
+            End If
             Thread.Sleep(100)
         End While
     End Sub
@@ -33,7 +37,9 @@ Public Class ConsoleProgram
         protocol.pack(data, cmd, props)
         Dim talker As New tcpTalk With {.host = "127.0.0.1", .port = port.console, .holdTime = 3000}
         talker.sendData = data
-        If Not talker.talk() Then Return Nothing
+        Dim ok = talker.talk()
+        talker.resetConnection()
+        If Not ok Then Return Nothing
         Dim reply As New pairs
         Dim index = 0
         Dim replyCmd As String = Nothing
@@ -104,7 +110,7 @@ Public Class ConsoleTests
     <Fact>
     Public Sub P3_typedLinesAndSpecialKeysReachTheServer()
         Dim received As New Concurrent.ConcurrentQueue(Of String)
-        Dim server As New tcpServer
+        Dim server As New tcpServer With {.holdTime = 1000}
         server.port = 0
         AddHandler server.receiveEx, Sub(ByRef handle As tcpServer.talkHandle, firstConnect As Boolean)
                                          protocol.handleevents(handle, Function(ByRef cmd As String, ByRef props As pairs, ByRef address As protocol.IPAddress, first As Boolean)

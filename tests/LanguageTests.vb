@@ -81,9 +81,9 @@ Public Class LanguageTests
     <Fact>
     Public Sub L5_errorHandle()
         Dim f As String = Path.Combine(Path.GetTempPath(), "lt" & createGUID())
-        Dim out As New StringWriter(), old As TextWriter = Console.Out
+        Dim out As New StringWriter(), old As TextWriter = System.Console.Out
         Dim oldMode = errorHandle.errorHandle.mode
-        Console.SetOut(out)
+        System.Console.SetOut(out)
         Try
             errorHandle.errorHandle.initial(f)
             Check.EndsWith(".errorHandle.log", f)
@@ -103,7 +103,7 @@ Public Class LanguageTests
         Finally
             errorHandle.errorHandle.skipErrorType = ""
             errorHandle.errorHandle.mode = oldMode
-            Console.SetOut(old)
+            System.Console.SetOut(old)
             errorHandle.errorHandle.finalize()
             errorHandle.errorHandle.fileStream = Nothing
             File.Delete(f)

@@ -35,7 +35,7 @@ Public Class outmgr(Of c As Windows.Forms.Control)
     End Property
     Public Function output(ByRef s As String) As Boolean
         common.strrplc2(s, n2nr, True)
-        assert(Me._buff.push_back(s.ToCharArray(), 0, -1, True), "_buff.push() returns false.")
+        base.assert(Me._buff.push_back(s.ToCharArray(), 0, -1, True), "_buff.push() returns false.")
         Return True
     End Function
     Public invokeMethod As New invokeDelegate(AddressOf invokeMethodImpl)
@@ -65,7 +65,7 @@ Public Class outmgr(Of c As Windows.Forms.Control)
 
     Public Function start() As Boolean
         If Me.out Is Nothing Then
-            assert(False, "no output control existing")
+            base.assert(False, "no output control existing")
             Return False
         End If
         Me._timer.Interval = Me.idletime
@@ -114,7 +114,7 @@ Public Class outmgr(Of c As Windows.Forms.Control)
     End Sub
 
     Protected Friend Sub _timer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles [_timer].Elapsed
-        assert((Me.out IsNot Nothing), "no output control, but passed check in start()?")
+        base.assert((Me.out IsNot Nothing), "no output control, but passed check in start()?")
         Dim x As Char()
 
         x = Nothing
@@ -155,7 +155,7 @@ Friend Class cserver
                                           ByRef address As cscommon.protocol.IPAddress, _
                                           ByVal firstConnect As Boolean) As Boolean
         If strsame(cmd, "setenv") Then
-            assert(props IsNot Nothing, "props is nothing.")
+            base.assert(props IsNot Nothing, "props is nothing.")
             Dim i As Integer
             Dim envname, envvalue As String
 
@@ -170,14 +170,14 @@ Friend Class cserver
                 End If
             Next
 
-            assert(envname IsNot Nothing AndAlso envvalue IsNot Nothing, "envname or envvalue property no found.")
+            base.assert(envname IsNot Nothing AndAlso envvalue IsNot Nothing, "envname or envvalue property no found.")
 
             Me._owner.env.setenv(envname, envvalue)
 
             props.clear()
             copy(cmd, "ok")
         ElseIf strsame(cmd, "getenv") Then
-            assert(props IsNot Nothing, "props is nothing.")
+            base.assert(props IsNot Nothing, "props is nothing.")
             Dim i As Integer
             Dim envname, envvalue As String
 
@@ -189,7 +189,7 @@ Friend Class cserver
                 End If
             Next
 
-            assert(envname IsNot Nothing, "envname property no found.")
+            base.assert(envname IsNot Nothing, "envname property no found.")
 
             envvalue = Me._owner.env.getenv(envname)
             props.clear()
@@ -203,7 +203,7 @@ Friend Class cserver
             props.push_back(std.pair.make_pair("envvalue", envvalue))
 
         ElseIf strsame(cmd, "output") Then
-            assert(props IsNot Nothing, "props is nothing.")
+            base.assert(props IsNot Nothing, "props is nothing.")
             Dim i As Integer
             Dim text As String
 
@@ -215,14 +215,14 @@ Friend Class cserver
                 End If
             Next
 
-            assert(text IsNot Nothing, "text property no found.")
+            base.assert(text IsNot Nothing, "text property no found.")
 
-            assert(Me._owner.out.output(text), "_owner.out.output() returns false.")
+            base.assert(Me._owner.out.output(text), "_owner.out.output() returns false.")
 
             props.clear()
             copy(cmd, "ok")
         ElseIf strsame(cmd, "getallenvs") Then
-            assert(props Is Nothing OrElse props.size = 0, "props is not empty.")
+            base.assert(props Is Nothing OrElse props.size = 0, "props is not empty.")
 
             If props Is Nothing Then
                 props = New std.vector(Of std.pair(Of String, String))
@@ -242,7 +242,7 @@ Friend Class cserver
 
             copy(cmd, "ok")
         ElseIf strsame(cmd, "setallenvs") Then
-            assert(props IsNot Nothing, "props is nothing.")
+            base.assert(props IsNot Nothing, "props is nothing.")
 
             Dim i As Integer
 
