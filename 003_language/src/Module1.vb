@@ -91,7 +91,7 @@ Public Module common
                 seperator.IndexOf(str(idx)) <> -1 AndAlso (idx = 0 OrElse surroundStr.IndexOf(str(idx - 1)) = -1)) Then 'seperator is not escaped
                 
             ' Reached only for a separator outside quotes that does not directly follow a surround
-            ' character. A separator right after a surround character is not a split point.
+            ' character. A separator right after a closing surround character is skipped below.
             If ((ignoreEmptyEntity AndAlso ignoreSurroundChar AndAlso lastpos >= idx) OrElse
                 (ignoreEmptyEntity AndAlso (Not ignoreSurroundChar) AndAlso lastpos >= idx - 1)) Then
                 
@@ -99,6 +99,8 @@ Public Module common
                 result.push_back(strmid(str, lastpos, idx - lastpos))
             End If
 
+            lastpos = idx + 1
+        ElseIf surrounde = False AndAlso seperator.IndexOf(str(idx)) <> -1 Then
             lastpos = idx + 1
         End If
 

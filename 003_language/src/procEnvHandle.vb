@@ -106,7 +106,7 @@ public class procEnvHandle
                     envvar = std.pair.make_pair(of string, string)(cmdArr.data(0), cmdArr.data(1))
                     raiseEvent environmentChanged(envvar)
                 end if
-            elseif strsame(oneline, 0, getallenvsPrefix, getallenvsPrefixLen, true) then
+            elseif strsame(oneline, 0, getallenvsPrefix, 0, getallenvsPrefixLen, true) then
                 dim envs as std.map(of string, string) = nothing
                 
                 raiseEvent environmentRequired(envs)
@@ -115,7 +115,7 @@ public class procEnvHandle
                 env = envs.begin()
                 
                 while not(env is nothing)
-                    iohandle.input(env.key & " " & env.value)
+                    iohandle.input(env.key & " " & env.value & vbCrLf)
                     env = env + 1
                 end while
             end if

@@ -98,11 +98,11 @@ Public Class circle(Of t)
 
     ''' <summary>
     ''' 先頭から len 個を取りだし data(start) から置く、len = -1 は全部。data は start + len の長さになる。
-    ''' 足りない時は何も取らない
+    ''' 足りない時は何も取らない、len = -1 で空なら待たない時は空の data を返す
     ''' </summary>
     Public Function pop_front(ByRef data() As t, Optional ByVal start As Long = 0, Optional ByVal len As Long = -1, Optional ByVal waitIfEmpty As Boolean = False) As Boolean
         If start < 0 OrElse len < -1 Then Return False
-        While empty() OrElse Not haveSize(len)
+        While (empty() AndAlso (len <> -1 OrElse waitIfEmpty)) OrElse Not haveSize(len)
             If Not waitIfEmpty Then Return False
             Threading.Thread.Sleep(waittime)
         End While
