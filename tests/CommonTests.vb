@@ -92,6 +92,9 @@ Public Class CommonTests
         Check.Equal(stringFilter.fixTrue, stringFilter.stringfilter.fixFilter("*b", "abcb"))
         Check.Equal(stringFilter.fixTrue, stringFilter.stringfilter.fixFilter("a**c*e", "abcdcxe"))
         Check.Equal(stringFilter.fixUndertermind, stringFilter.stringfilter.fixFilter("ab", "abc"))
+        ' A trailing "*" also matches nothing.
+        Check.True(stringFilter.stringfilter.fixFilterLite("log*", "log"))
+        Check.Equal(stringFilter.fixFalse, stringFilter.stringfilter.fixFilter("-tmp*", "tmp"))
         Check.True(common.fixFilter("-a*", "b"))
         Check.False(common.fixFilter("-a*", "ab"))
         Check.False(common.fixFilter("a*", "b"))

@@ -72,6 +72,17 @@ Public Class LanguageTests
             bs.Seek(1, SeekOrigin.Begin)
             Check.Equal(1, bs.Read(buff, 0, 1)) : Check.Equal(1, bs.Read(buff, 1, 2))
             Check.Equal(New Byte() {8, 9, 0}, buff)
+            ' Past the end Read gives 0 until a Seek moves back; what Write puts reads back.
+            Check.Equal(0, bs.Read(buff, 0, 1))
+            bs.Seek(0, SeekOrigin.Begin)
+            Check.Equal(2, bs.Read(buff, 0, 2))
+            bs = New binaryStream(f, OpenAccess.ReadWrite, OpenShare.Shared)
+            bs.Seek(1, SeekOrigin.Begin)
+            bs.Write(New Byte() {5, 6}, 0, 2)
+            Check.Equal(3L, bs.Position)
+            bs.Seek(0, SeekOrigin.Begin)
+            Check.Equal(3, bs.Read(buff, 0, 3))
+            Check.Equal(New Byte() {7, 5, 6}, buff)
             FileClose()
         Finally
             File.Delete(f)

@@ -62,6 +62,8 @@ Public Class ProcTests
     ' L24
     <Fact>
     Public Sub procIOHandlePumpsOutputErrorAndInput()
+        ' With no process, start reports the error and stops there.
+        Call New procIOHandle().start()
         run("printf 'name? '" & vbLf & "read x" & vbLf & "echo ""out:$x""" & vbLf & "echo ""err:$x"" >&2")
         Check.True(waitFor(Function() text(outText) = "name? "))
         h.input("sam" & vbLf)

@@ -303,6 +303,11 @@ Public Const singleCharSign As Char = "?"
         End If
     Loop
 
+    ' A "*" left at the end of the pattern matches no characters.
+    Do While didx < length AndAlso defination(didx) = multiCharSign
+        didx = didx + 1
+    Loop
+
     ' Anything left unconsumed on either side fails: "ab" does not match "abc".
     If didx < length Or nidx < mlength Then
         return false

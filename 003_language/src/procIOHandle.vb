@@ -39,6 +39,7 @@ public class procIOHandle
     public overloads sub start()
         if (process is nothing) then
             _errorHandle.raiseError("process is nothing, cannot start. [exited before start?]", Global.errorHandle.errorType.unsupported)
+            return
         end if
         ' Without this setting, process_Exited never fires and the final output is never
         ' delivered.

@@ -13,7 +13,7 @@ Public Class binaryStream
 
     Overloads Overrides ReadOnly Property CanRead() As Boolean
         Get
-            Return Not EOF(filepoint) And (filepoint <> closed)
+            Return filepoint <> closed
         End Get
     End Property
     Overloads Overrides ReadOnly Property CanSeek() As Boolean
@@ -110,7 +110,12 @@ Public Class binaryStream
 
 #Region "写入"
     Overloads Overrides Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer)
-
+        Dim i As Integer
+        For i = 0 To count - 1
+            ' Written at the stream's position; record numbers count from 1, as in Read.
+            FilePut(Me.filepoint, buffer(offset + i), Me.offset + i + 1)
+        Next
+        Me.offset += count
     End Sub
 #End Region
 
