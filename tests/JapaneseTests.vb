@@ -34,6 +34,7 @@ Public Class JapaneseTests
             Check.Equal("tukyu", ime.any2pron("東京", 1))
             Check.Equal("tuku", ime.any2pron("東京"))
             Check.Equal("oosaka", ime.any2pron("大阪", 0))
+            Check.Equal("fyuujon", ime.any2pron("フュージョン", 0))
         Finally
             IO.File.Delete(dict)
         End Try

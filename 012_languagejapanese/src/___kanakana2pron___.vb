@@ -6,7 +6,8 @@ Partial Public Module ___kanakana2pron___
         "チャcha チュchu チョcho チェche ニャnya ニュnyu ニョnyo ヒャhya ヒュhyu ヒョhyo " &
         "ビャbya ビュbyu ビョbyo ピャpya ピュpyu ピョpyo ミャmya ミュmyu ミョmyo " &
         "リャrya リュryu リョryo ファfa フィfi フェfe フォfo ヴァva ヴィvi ヴェve ヴォvo " &
-        "ウィwi ウェwe ウォwo ティti ディdi トゥtu ドゥdu デュdyu ツァtsa ツェtse ツォtso").
+        "ウィwi ウェwe ウォwo ティti ディdi トゥtu ドゥdu デュdyu ツァtsa ツェtse ツォtso " &
+        "フュfyu ヴュvyu テュtyu イェye スィsi ズィzi クァkwa グァgwa ヂャja ヂュju ヂョjo").
         Split(" "c).ToDictionary(Function(x) x.Substring(0, 2), Function(x) x.Substring(2))
 
     ''' <summary>
