@@ -103,6 +103,8 @@ Public Class ConsoleTests
         Check.Equal("12", value(ConsoleProgram.request("getenv", "envname", "font_size"), "envvalue"))
         ConsoleProgram.request("output", "text", "x")
         Check.True(waitFor(Function() CInt(program.form.Invoke(Function() program.form.output.ForeColor.ToArgb())) = -65536))
+        ' After the font changes, the output area still fills the window above the input line.
+        Check.Equal(program.form.ClientSize.Height - program.form.input.Height, CInt(program.form.Invoke(Function() program.form.output.Height)))
         Check.Equal("fail", value(ConsoleProgram.request("getenv", "envname", "no_such_setting"), "cmd"))
         Check.Equal("unknown", value(ConsoleProgram.request("no_such_command"), "cmd"))
     End Sub

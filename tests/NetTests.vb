@@ -161,6 +161,10 @@ Public Class NetTests
         Check.True(tcpTransBase.receive(a, back, 1000))
         Check.Equal(2, back.fieldCount)
         Check.Equal("cd", back.take(Of String)(1))
+        ' An empty message is a 0 header with no body.
+        Check.True(tcpTransBase.send(a, New netTransData, 1000))
+        Check.True(tcpTransBase.receive(b, back, 1000))
+        Check.Equal(0, back.fieldCount)
         a.Close()
         b.Close()
     End Sub

@@ -8,9 +8,9 @@ Public Class console
     Inherits Form
 
     Public env As New envmgr
-    Public out As outmgr(Of TextBox)
+    Public out As outmgr(Of RichTextBox)
     Friend server As cserver
-    Friend WithEvents output As New TextBox
+    Friend WithEvents output As New RichTextBox
     Friend WithEvents input As New TextBox
 
     Public Function port() As Integer
@@ -33,7 +33,7 @@ Public Class console
         ClientSize = New Drawing.Size(640, 400)
         output.Multiline = True
         output.ReadOnly = True
-        output.ScrollBars = ScrollBars.Vertical
+        output.ScrollBars = RichTextBoxScrollBars.Vertical
         output.Dock = DockStyle.Fill
         input.Dock = DockStyle.Bottom
         input.MaxLength = Convert.ToInt32(env.getenv(defenvname.inputBuffLen))
@@ -41,7 +41,7 @@ Public Class console
         Controls.Add(input)
         ActiveControl = input
 
-        out = New outmgr(Of TextBox)(output)
+        out = New outmgr(Of RichTextBox)(output)
         out.env = env
         server = New cserver(Me)
     End Sub

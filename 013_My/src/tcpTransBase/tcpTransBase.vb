@@ -25,6 +25,7 @@ Private Function writeStream(ByRef stream As NetworkStream, ByRef buff() As Byte
     If buff Is Nothing OrElse buff.Length < size Then
         Return False
     End If
+    If size = 0 Then Return True
     stream.WriteTimeout = CInt(size * defaultSleepTime / defaultSleepTime) 'send out average rate 1KB/s
     Do
         Try
@@ -85,6 +86,7 @@ Private Function readStream(ByRef stream As NetworkStream, ByRef buff() As Byte,
         ReDim buff(Math.Min(size, dataSizePrefixLength))
     End If
 
+    If size = 0 Then Return True
     stream.ReadTimeout = CInt(size * defaultSleepTime / defaultSleepTime)
 retryRead:
     receiveSuccess = True
