@@ -68,6 +68,8 @@ Public Class SqlTests
         Check.Equal(New Object() {1, "Ann", 2.5, 1L << 40, True}, table.Rows(0).ItemArray)
         ' NULL cells come back as their column type's empty value.
         Check.Equal(New Object() {2, "", 0.0, 0L, False}, table.Rows(1).ItemArray)
+        ' Two columns named id: the table cannot hold the second, so the result is incomplete.
+        Check.False(db.query("select a.id, b.id from person a join person b on a.id = b.id", table))
 
         Check.False(db.execute("insert into nowhere values(1)"))
         db.reset()

@@ -181,7 +181,9 @@ Implements dataInter
                         table.Columns.Add(New DataColumn(reader.GetName(i), reader.GetFieldType(i)))
                     Next
                     If reader.HasRows Then
-                        While reader.Read
+                        ' Under On Error Resume Next a failing Read would enter the body again and
+                        ' again, so the loop ends at the first error.
+                        While Err.Number = 0 AndAlso reader.Read
                             newRow = table.NewRow
                             For i = 0 To reader.FieldCount - 1
                                 newRow.Item(i) = reader.Item(i)
@@ -195,9 +197,10 @@ Implements dataInter
                     End If
                     ' The reader is closed before clear() resets the shared command.
                     reader.Close()
+                    ' A column or row that failed to load leaves Err set: the table is incomplete.
+                    query = (Err.Number = 0)
                     raiseError("run query on SQLServer, cmd = """ & _command.CommandText.Substring(0, min(_command.CommandText.Length, displayRange)) & _
                                          """, returnRow = " & table.Rows.Count.ToString, errorHandle.errorType.information)
-                    query = True
                 Else
                     raiseError("run query on SQLServer failed, cmd = """ & _command.CommandText.Substring(0, min(_command.CommandText.Length, displayRange)) & """", errorHandle.errorType.warning)
                     query = False
@@ -303,6 +306,8 @@ Implements dataInter
         ' Only a Broken connection is reopened. A Closed one, for example after reset(), is left
         ' alone.
         If _conn.State = ConnectionState.Broken Then
+            ' Open refuses a connection that is not Closed.
+            _conn.Close()
             connect()
         End If
     End Sub
