@@ -108,7 +108,7 @@ Public Class outmgr(Of c As Windows.Forms.Control)
             font_size = System.Convert.ToSingle(Me.env.getenv("font_size"))
 
             tempfont = New System.Drawing.Font(font_family, font_size)
-            If Me.out.Font.Equals(tempfont) = False Then Me.out.Font = tempfont
+            If Me.out.Font.Equals(tempfont) = False Then Me.out.Font = tempfont Else tempfont.Dispose()
 
         End If
     End Sub

@@ -13,9 +13,11 @@ Public Module ___pron2norm___
         If ife Is Nothing Then
             ife = New IFEClass()
             Dim r As Boolean = ife.Initialize()
-            ' The result stays Nothing if initialization fails.
+            ' The result stays Nothing if initialization fails, and the next call tries again.
             If r Then
                 res = ife.pronToNormal(str)
+            Else
+                ife = Nothing
             End If
         Else
             res = ife.pronToNormal(str)
