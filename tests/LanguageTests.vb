@@ -31,6 +31,7 @@ Public Class LanguageTests
         Dim md5 = Security.Cryptography.MD5.Create().ComputeHash(Text.Encoding.UTF8.GetBytes("abc"))
         Check.Equal(CInt(md5(0)) << 24 Or CInt(md5(4)) << 16 Or CInt(md5(8)) << 8 Or md5(12), shortmd5signing("abc"))
         Check.Equal(signing("abc"), signing("ab" & "c"))
+        Check.Equal(&H20001, signing(&H10002)) : Check.Equal(&H7FFFFFFF, signing(-32768))
         Dim M(,) As Integer = Nothing
         Check.Equal(3, levenshtein("kitten".ToCharArray(), "sitting".ToCharArray(), M))
         Check.Equal(1, M(2, 2)) : Check.Equal(7, M(0, 7)) : Check.Equal(3, M(6, 7))
@@ -58,6 +59,8 @@ Public Class LanguageTests
         Dim src As IO.Stream = New MemoryStream(New Byte() {1, 2, 3}), dst As IO.Stream = New MemoryStream()
         Check.True(syncStream(src, dst))
         Check.Equal(New Byte() {1, 2, 3}, DirectCast(dst, MemoryStream).ToArray())
+        src = New MemoryStream(New Byte() {4}) : Check.True(syncStream(src, dst))
+        Check.Equal(New Byte() {4}, DirectCast(dst, MemoryStream).ToArray())
         Dim f As String = Path.GetTempFileName()
         Try
             Dim w As New StreamWriter(f)
@@ -68,7 +71,7 @@ Public Class LanguageTests
             File.WriteAllBytes(f, New Byte() {7, 8, 9})
             Dim bs As New binaryStream(f, OpenAccess.Read, OpenShare.Shared)
             Dim buff(2) As Byte
-            Check.Equal(3L, bs.Length)
+            Check.Equal(3L, bs.Length) : Check.Equal(2L, bs.Seek(-1, SeekOrigin.End))
             bs.Seek(1, SeekOrigin.Begin)
             Check.Equal(1, bs.Read(buff, 0, 1)) : Check.Equal(1, bs.Read(buff, 1, 2))
             Check.Equal(New Byte() {8, 9, 0}, buff)
@@ -111,6 +114,17 @@ Public Class LanguageTests
                 Dim log As String = New StreamReader(r, Text.Encoding.Unicode).ReadToEnd()
                 Check.Contains(m1 & vbCrLf, log) : Check.Contains(m2, log) : Check.Contains(m3, log)
             End Using
+            ' A write that fails (the device is full) still lets other threads log afterwards.
+            Dim logfile = errorHandle.errorHandle.fileStream, freed As Boolean = False
+            errorHandle.errorHandle.mutex.WaitOne()
+            errorHandle.errorHandle.fileStream = New FileStream("/dev/full", FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1)
+            Check.ThrowsAny(Of IOException)(Sub() raiseError(errorHandle.displayMode.silent, m1))
+            errorHandle.errorHandle.fileStream = logfile : errorHandle.errorHandle.mutex.ReleaseMutex()
+            Dim t As New Threading.Thread(Sub()
+                                              freed = errorHandle.errorHandle.mutex.WaitOne(1000)
+                                              If freed Then errorHandle.errorHandle.mutex.ReleaseMutex()
+                                          End Sub)
+            t.Start() : t.Join() : Check.True(freed)
         Finally
             errorHandle.errorHandle.skipErrorType = ""
             errorHandle.errorHandle.mode = oldMode
@@ -134,6 +148,7 @@ Public Class LanguageTests
         Check.Equal(0, m(5))
         Check.True(New bytes(New Byte() {1, 2}).CompareTo(New bytes(New Byte() {1, 2, 0})) < 0)
         Check.True(New bytes(New Byte() {1, 3}).CompareTo(New bytes(New Byte() {1, 2, 0})) > 0)
+        Check.True(New memblock(Of String)({"a", "b"}).CompareTo(New memblock(Of String)({"a", "c"})) < 0)
     End Sub
 
     <Fact>
@@ -179,6 +194,7 @@ Public Class LanguageTests
         Check.Equal("ab", strmid("abc", -1, 2)) : Check.Equal("", strmid("abc", 1, -2)) : Check.Equal("", strmid("abc", 5))
         Check.Null(strleft(Nothing, 2)) : Check.Equal("", strright("abc", 0))
         Check.Equal("a", kickBetween("a(b", "(", ")"))
+        Check.Equal("a)b", kickBetween("a)b", "(", ")")) : Check.Equal("ac)d", kickBetween("a(b)c)d", "(", ")"))
         Check.Equal("1024B {1024}", memorySizeDisplay(1024)) : Check.Equal("1.5KB", memorySizeDisplay(1536, ""))
         Check.Null(strcombine(New String() {}, ","))
         Dim s As String = "  "
@@ -187,6 +203,7 @@ Public Class LanguageTests
         Check.False(kickChars(s, "")) : Check.True(strsame(Nothing, ""))
         Dim back As String = Nothing
         Check.True(convertStringBack("a\qb", back)) : Check.Equal("ab", back)
+        Check.True(convertStringBack("a\", back)) : Check.Equal("a\", back)
         Check.False(convertString(Nothing, back))
         Check.Equal(2, levenshtein(Nothing, "ab".ToCharArray()))
     End Sub
@@ -219,11 +236,12 @@ Public Class LanguageTests
         dst.Write(New Byte() {9, 9, 9}, 0, 3)
         Check.Equal(-1L, writeStream(dst, b, 1))
         Check.True(writeStream(dst, New bytes(New Byte() {1})))
-        Check.Equal(New Byte() {1, 9, 9}, DirectCast(dst, MemoryStream).ToArray())
+        Check.Equal(New Byte() {1}, DirectCast(dst, MemoryStream).ToArray())
         Dim m As New memblock(Of Byte)(New Byte() {1})
         m.copy(CType(Nothing, Byte())) : m(3) = 7 : Check.Equal(New Byte() {1}, m.data)
         m.clear() : Check.Equal(0, m.size)
         m += New Byte() {2} : Check.Equal(New Byte() {2}, m.data)
+        m = Nothing : m += CByte(5) : Check.Equal(New Byte() {5}, m.data)
     End Sub
 
 End Class

@@ -72,44 +72,48 @@ Public Module _errorHandle
         ' Serializes console, message box and log output across threads, so entries are never
         ' interleaved.
         If mutex.WaitOne Then
+            ' Released in Finally, so a failed write does not leave other threads waiting.
+            Try
 
-            ' skipErrorType lists type characters to hide from the console or message box; the log
-            ' file still receives those entries.
-            If skipErrorType.IndexOf(errorTypeChar(CInt(errType)).ToString()) = -1 Then
-                'console stream
-                If mode = Global.errorHandle.displayMode.console Then
-                    Console.WriteLine(errMsg)
-                Else
-                    'message box stream
-                    If mode = Global.errorHandle.displayMode.msgbox Then
-                        MsgBox(errMsg)
+                ' skipErrorType lists type characters to hide from the console or message box; the log
+                ' file still receives those entries.
+                If skipErrorType.IndexOf(errorTypeChar(CInt(errType)).ToString()) = -1 Then
+                    'console stream
+                    If mode = Global.errorHandle.displayMode.console Then
+                        Console.WriteLine(errMsg)
+                    Else
+                        'message box stream
+                        If mode = Global.errorHandle.displayMode.msgbox Then
+                            MsgBox(errMsg)
+                        End If
+                    End If
+
+
+                End If
+
+                ' The log file is opened only when a call asks for autologfile; once it is open, every
+                ' later call writes to it.
+                If fileStream Is Nothing And autologfile Then
+
+                    initial(applicationSign())
+                End If
+
+                If Not fileStream Is Nothing Then
+                    If fileStream.CanWrite() Then
+                        ' Each entry is UTF-16 text followed by a UTF-16 CR LF, matching the encoding
+                        ' of newline.unicode.
+                        buff = System.Text.Encoding.Unicode.GetBytes(errMsg)
+                        fileStream.Write(buff, 0, buff.Length)
+                        fileStream.Write(newline.unicode.data, 0, newline.unicode.size)
+                        ' Flushed after every entry so each line reaches the file before the next
+                        ' call.
+                        fileStream.Flush()
+
                     End If
                 End If
-
-
-            End If
-
-            ' The log file is opened only when a call asks for autologfile; once it is open, every
-            ' later call writes to it.
-            If fileStream Is Nothing And autologfile Then
-
-                initial(applicationSign())
-            End If
-
-            If Not fileStream Is Nothing Then
-                If fileStream.CanWrite() Then
-                    ' Each entry is UTF-16 text followed by a UTF-16 CR LF, matching the encoding
-                    ' of newline.unicode.
-                    buff = System.Text.Encoding.Unicode.GetBytes(errMsg)
-                    fileStream.Write(buff, 0, buff.Length)
-                    fileStream.Write(newline.unicode.data, 0, newline.unicode.size)
-                    ' Flushed after every entry so each line reaches the file before the next
-                    ' call.
-                    fileStream.Flush()
-
-                End If
-            End If
-            mutex.ReleaseMutex()
+            Finally
+                mutex.ReleaseMutex()
+            End Try
         End If
 
     End Sub

@@ -215,8 +215,10 @@ Partial Public Module base
         Dim hash As Int32 = v.GetHashCode
         ' The two 16-bit halves swap places; for example, &H00010002 becomes &H00020001. On Int32,
         ' >> is an arithmetic shift, so for a negative hash the upper half of hash >> 16 is filled
-        ' with ones before the add.
-        hash = (hash >> 16) + (hash << 16)
+        ' with ones before the add. The add is done in Long and wraps as Int32 addition would, so
+        ' a negative hash whose low half is &H8000 gives &H7FFFxxxx instead of an overflow.
+        Dim sum As Long = CLng(hash >> 16) + (hash << 16)
+        hash = CInt(If(sum < Int32.MinValue, sum + &H100000000L, sum))
         Return hash
     End Function
 
@@ -428,11 +430,12 @@ Partial Public Module base
         dst = ""
         leng = src.Length - 1
         For i = 0 To leng
-            If src.Chars(i) = "\"c Then
+            If src.Chars(i) = "\"c And i < leng Then
                 ' Raising i inside the For makes the loop step over the escape letter. Input is
                 ' expected in the form that convertString writes, where every backslash is
                 ' followed by t, r, n, 0 or a backslash. A backslash followed by any other
-                ' character is dropped together with that character.
+                ' character is dropped together with that character; a lone backslash at the
+                ' end is kept as it is.
                 i += 1
                 c = src.Chars(i)
                 If c = "t"c Then
@@ -1305,10 +1308,11 @@ Partial Public Module base
             Return -1
         End If
 
-        ' Writing always starts at offset 0, so earlier content of the target is overwritten. The
-        ' target must support Seek.
+        ' Writing always starts at offset 0 and the target is then cut to length, so the earlier
+        ' content of the target is replaced. The target must support Seek and SetLength.
         stream.Seek(0, IO.SeekOrigin.Begin)
         stream.Write(buff.data, 0, length)
+        stream.SetLength(length)
         Return length
     End Function
 
@@ -1420,14 +1424,15 @@ Partial Public Module base
             ' A left marker opens a level when it comes before the next right marker, or at any
             ' time when no level is open. While found_right is -1, found_left < found_right is
             ' false, so a left marker then counts only at depth 0. Only text read at depth 0 is
-            ' kept. For example, "a(b(c)d)e" with "(" and ")" gives "ae".
+            ' kept. For example, "a(b(c)d)e" with "(" and ")" gives "ae". A right marker with no
+            ' level open is kept as text: "a)b" stays "a)b".
             If (found_left < found_right Or count = 0) And found_left <> -1 Then
                 If count = 0 Then
                     s &= base.strmid(content, offset, found_left - offset)
                 End If
                 count += 1
                 offset = found_left + len_left
-            ElseIf found_right <> -1 Then
+            ElseIf found_right <> -1 And count > 0 Then
                 count -= 1
                 offset = found_right + len_right
             Else

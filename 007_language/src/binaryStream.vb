@@ -95,8 +95,9 @@ Public Class binaryStream
             Case System.IO.SeekOrigin.Current
                 Me.offset += offset
             Case System.IO.SeekOrigin.End
-                ' End counts backwards here: offset 10 on a 100-byte file gives position 90.
-                Me.offset = LOF(Me.filepoint) - offset
+                ' offset is added to the length, as for any Stream: offset -10 on a 100-byte file
+                ' gives position 90.
+                Me.offset = LOF(Me.filepoint) + offset
         End Select
         Return Me.offset
     End Function

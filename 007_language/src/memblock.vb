@@ -106,8 +106,10 @@ Public Class memblock(Of valueT As IComparable)
 
     '! 合并并向左边的memblock填充右边数组中的数据
     Public Shared Operator +(ByVal left As memblock(Of valueT), ByVal right As valueT()) As memblock(Of valueT)
+        ' A missing left operand starts from an empty block, so the result still holds right.
+        If left Is Nothing Then left = New memblock(Of valueT)()
         Dim leftlen As Integer = left.size
-        If Not left Is Nothing And Not right Is Nothing Then
+        If Not right Is Nothing Then
             ReDim Preserve left.data(leftlen + right.Length - 1)
             Array.Copy(right, 0, left.data, leftlen, right.Length)
         End If
@@ -171,7 +173,7 @@ Public Class memblock(Of valueT As IComparable)
         '前i-1个元素相等
         If i < minLen Then
             '从第i个元素开始第一个分晓
-            Return System.Convert.ToInt32(at(i)) - System.Convert.ToInt32(right.at(i))
+            Return at(i).CompareTo(right.at(i))
         Else
             '前size - right.size个元素相等（如果一样都没有那就是真的相等了：v.at(v.size - right.size)==w.at(w.size - right.size)）
             Return size - right.size
