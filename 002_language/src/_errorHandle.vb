@@ -41,40 +41,44 @@ Public Module _errorHandle
 
         ' Keeps console, message box and file output from different threads from interleaving.
         If mutex.WaitOne Then
+            ' Released in Finally, so a failed write does not leave other threads waiting.
+            Try
 
-            ' skipErrorType only suppresses display; the line is still written to the log file.
-            If _skipErrorType.IndexOf(typeChar) = -1 Then
+                ' skipErrorType only suppresses display; the line is still written to the log file.
+                If _skipErrorType.IndexOf(typeChar) = -1 Then
 
-                If mode = errorHandle.displayMode.console Then
-                    Console.WriteLine(errMsg)
+                    If mode = errorHandle.displayMode.console Then
+                        Console.WriteLine(errMsg)
 
-                ElseIf mode = errorHandle.displayMode.msgbox Then
-                    MsgBox(errMsg)
+                    ElseIf mode = errorHandle.displayMode.msgbox Then
+                        MsgBox(errMsg)
 
-                End If
-
-            End If
-
-            ' The log is opened on first need, named after applicationSign().
-            If fileStream Is Nothing And autologfile Then
-                errorHandle.initial(applicationSign())
-            End If
-
-            If Not fileStream Is Nothing Then
-                If fileStream.CanWrite Then
-                    ' The log is written as UTF-16 bytes, each line followed by the Unicode
-                    ' newline.
-                    log = System.Text.Encoding.Unicode.GetBytes(errMsg)
-
-                    fileStream.Write(log, 0, log.Length)
-                    fileStream.Write(newline.unicode.data, 0, newline.unicode.size)
-
-                    fileStream.Flush()
+                    End If
 
                 End If
-            End If
 
-            mutex.ReleaseMutex()
+                ' The log is opened on first need, named after applicationSign().
+                If fileStream Is Nothing And autologfile Then
+                    errorHandle.initial(applicationSign())
+                End If
+
+                If Not fileStream Is Nothing Then
+                    If fileStream.CanWrite Then
+                        ' The log is written as UTF-16 bytes, each line followed by the Unicode
+                        ' newline.
+                        log = System.Text.Encoding.Unicode.GetBytes(errMsg)
+
+                        fileStream.Write(log, 0, log.Length)
+                        fileStream.Write(newline.unicode.data, 0, newline.unicode.size)
+
+                        fileStream.Flush()
+
+                    End If
+                End If
+
+            Finally
+                mutex.ReleaseMutex()
+            End Try
 
         End If
 

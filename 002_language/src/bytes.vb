@@ -87,8 +87,10 @@ Public Class bytes
     End Operator
     Public Shared Operator +(ByVal left As bytes, ByVal right() As Byte) As bytes
         Dim left_length As Int32
-        If Not (left Is Nothing) Then left_length = left.size
-        If Not (left Is Nothing) And Not (right Is Nothing) Then
+        ' A missing left operand starts from an empty buffer, so the result still holds right.
+        If left Is Nothing Then left = New bytes()
+        left_length = left.size
+        If Not (right Is Nothing) Then
             ' Grows left in place and returns it, so a + b also changes a.
             ReDim Preserve left.data(left_length + right.Length - 1)
             Array.Copy(right, 0, left.data, left_length, right.Length)

@@ -253,8 +253,10 @@ Public Module common
         Dim i As Int32 = v.GetHashCode
         ' For non-negative i this swaps the two 16-bit halves, e.g. &H00010002 becomes &H00020001.
         ' For negative i the right shift copies the sign bit, so the result is a sum rather than a
-        ' swap.
-        i = (i >> 16) + (i << 16)
+        ' swap. The sum is taken in Int64 and wraps as Int32 addition would, so a negative i whose
+        ' low half is &H8000 gives &H7FFFxxxx instead of an overflow.
+        Dim sum As Int64 = CLng(i >> 16) + (i << 16)
+        i = CInt(If(sum < Int32.MinValue, sum + &H100000000L, sum))
         Return i
     End Function
 
@@ -390,8 +392,8 @@ Public Module common
         Dim i As Int32 = Nothing
         For i = 0 To src.Length - 1
             ' Reverses convertString. A backslash followed by any other character drops both
-            ' characters.
-            If src(i) = "\" Then
+            ' characters; a lone backslash at the end is kept as it is.
+            If src(i) = "\" And i < src.Length - 1 Then
                 i += 1
                 Select Case src(i)
                     Case "t"
@@ -877,10 +879,11 @@ Public Module common
             Return -1
         End If
 
-        ' Writing always starts at position 0 and overwrites existing content, so the stream must
-        ' be seekable.
+        ' Writing always starts at position 0 and the stream is then cut to length, so existing
+        ' content is replaced; the stream must be seekable.
         stream.Seek(0, System.IO.SeekOrigin.Begin)
         stream.Write(buff.data, 0, length)
+        stream.SetLength(length)
 
         Return length
     End Function
@@ -947,14 +950,14 @@ Public Module common
             indexright = content.IndexOf(right, index)
             ' stack counts nesting depth. Text is kept only while the depth is 0, so
             ' kickBetween("a(b(c)d)e", "(", ")") gives "ae". A left marker that is never closed
-            ' drops everything after it.
+            ' drops everything after it; a right marker with no level open is kept as text.
             If ((indexleft < indexright Or stack = 0) And indexleft <> defaultValue.queryNoInDBIndex) Then
                 If (stack = 0) Then
                     ret &= strmid(content, index, indexleft - index)
                 End If
                 stack += 1
                 index = indexleft + lenleft
-            ElseIf (indexright = defaultValue.queryNoInDBIndex) Then
+            ElseIf (indexright = defaultValue.queryNoInDBIndex Or stack = 0) Then
                 Exit While
             Else
                 stack -= 1
