@@ -79,31 +79,35 @@ Public Module _errorHandle
         ' thread safe
         ' single thread concept
         If mutex.WaitOne Then
-            ' Only the display is suppressed here. The file write below still happens.
-            If errorHandle.errorHandle.skipErrorType.Contains(typeChar) = False Then
-                If mode = errorHandle.displayMode.console Then
-                    Console.WriteLine(errMsg)
-                ElseIf mode = errorHandle.displayMode.msgbox Then
-                    MsgBox(errMsg)
+            ' Released in Finally, so a failed write does not leave other threads waiting.
+            Try
+                ' Only the display is suppressed here. The file write below still happens.
+                If errorHandle.errorHandle.skipErrorType.Contains(typeChar) = False Then
+                    If mode = errorHandle.displayMode.console Then
+                        Console.WriteLine(errMsg)
+                    ElseIf mode = errorHandle.displayMode.msgbox Then
+                        MsgBox(errMsg)
+                    End If
                 End If
-            End If
 
-            ' With autologfile, a log named after applicationSign is opened on first use.
-            If fileStream Is Nothing = True And autologfile = True Then initial(defaultValue.applicationSign())
+                ' With autologfile, a log named after applicationSign is opened on first use.
+                If fileStream Is Nothing = True And autologfile = True Then initial(defaultValue.applicationSign())
 
-            If fileStream Is Nothing = False Then ' write into error handle file
-                If fileStream.CanWrite Then
-                    ' Entries are written as UTF-16 little-endian with no byte order mark.
-                    Dim aa As Byte() = System.Text.Encoding.Unicode.GetBytes(errMsg)
-                    fileStream.Write(aa, 0, aa.Length)
-                    fileStream.Write(newline.newline.unicode().data, 0, newline.newline.unicode().size)
-                    ' Flushing after each entry keeps the log complete even if the application
-                    ' exits right after.
-                    fileStream.Flush()
+                If fileStream Is Nothing = False Then ' write into error handle file
+                    If fileStream.CanWrite Then
+                        ' Entries are written as UTF-16 little-endian with no byte order mark.
+                        Dim aa As Byte() = System.Text.Encoding.Unicode.GetBytes(errMsg)
+                        fileStream.Write(aa, 0, aa.Length)
+                        fileStream.Write(newline.newline.unicode().data, 0, newline.newline.unicode().size)
+                        ' Flushing after each entry keeps the log complete even if the application
+                        ' exits right after.
+                        fileStream.Flush()
+                    End If
                 End If
-            End If
 
-            mutex.ReleaseMutex()
+            Finally
+                mutex.ReleaseMutex()
+            End Try
         End If
 
     End Sub
