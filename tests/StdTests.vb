@@ -9,6 +9,8 @@ Public Class StdTests
         v(0) = 7 : v(9) = 9
         Check.Equal(New Integer() {7, 2, 3, 4}, v.dataSeries())
         Check.Equal(0, v(9))
+        Dim a As Integer() = Nothing : v.fill(a) : Check.Equal(New Integer() {7, 2, 3, 4}, a)
+        Check.True(v.set(1, 5)) : Check.False(v.set(9, 9)) : Check.Equal(5, v(1))
         Dim rows() As Object = {row("b", "10"), row("a", "9"), row("c", "10")}
         Array.Sort(rows, New std.vectorStringComparer(row("-n1", "s0")))
         Check.Equal({"b", "c", "a"}, rows.Select(Function(r) DirectCast(r, std.vector(Of String))(0)))
@@ -193,6 +195,9 @@ Public Class StdTests
         Check.True(c.initial(row("-1")))
         Check.True(c.Compare(row("x", "a"), row("x", "b")) > 0)
         Check.Equal(0, c.Compare(row("x"), row("y")))
+        Check.False(c.initial(row("+", "n", "sx", "n0")))
+        Check.True(c.Compare(row("2"), row("10")) < 0) : Check.True(c.Compare(row("x"), row("1")) < 0)
+        Check.True(c.initial(row("u1"))) : Check.True(c.Compare(row("a", Nothing), row("a", "b")) < 0)
     End Sub
 
 End Class

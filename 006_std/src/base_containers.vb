@@ -84,10 +84,9 @@ Public Class vector(Of valueType)
 	Public Sub fill(ByRef dest() As valueType)
 		Dim i As Integer
 
-        ' dest must not be Nothing, because its Length is read first. A shorter dest is replaced
-        ' with an array of exactly _size items. A longer one is reused, and its elements past
-        ' _size are left unchanged.
-        If dest.Length < _size Then dest = New valueType(_size - 1) {}
+        ' A Nothing or shorter dest is replaced with an array of exactly _size items. A longer one
+        ' is reused, and its elements past _size are left unchanged.
+        If dest Is Nothing OrElse dest.Length < _size Then dest = New valueType(_size - 1) {}
 
         For i = 0 To _size - 1
 			copy(dest(i), _data(i))
@@ -289,16 +288,15 @@ Public Class vector(Of valueType)
     ''' ├設置(Set)﹕給指定索引位置設置内容。<para></para>
     '''		├行為相當於⁞ data(index) = value
     '''		├不改變 vector 的 size。
-    '''		└傳回值並無特殊意義。
+    '''		└寫入時傳回 True﹐索引無效時傳回 False。
     ''' </summary>
     ''' <param name="index">索引位置</param>
     ''' <param name="value">給該指定位置設置的內容</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function [set](ByVal index As Integer, ByRef value As valueType) As Boolean
-        ' The result is never assigned, so callers always receive False whether or not the write
-        ' happened.
-        If availableIndex(index) Then copy(_data(index), value)
+        ' True when the write happened, False for an index outside 0 to _size - 1.
+        If availableIndex(index) Then copy(_data(index), value) : Return True
     End Function
 
     ''' <summary>
@@ -464,12 +462,14 @@ Public Class vectorStringComparer
                         buf.sortMethod = sortMethodDefine.string
                 End Select
 
-                buf.columnIndex = Convert.ToInt32(strright(factor, leng - i))
+                ' A column part that is missing or not a number fails the factor.
+                If Not Integer.TryParse(strright(factor, leng - i), buf.columnIndex) Then ret = False
             Else
                 ret = False
             End If
 
-            factors.push_back(buf)
+            ' A failed factor is not kept, so it takes no part in Compare.
+            If ret Then factors.push_back(buf)
         End If
 
         Return ret
@@ -514,23 +514,20 @@ Public Class vectorStringComparer
         Else
             Select Case factor.sortMethod
                 Case sortMethodDefine.number
-                    val_x = Convert.ToDouble(x(factor.columnIndex))
-                    val_y = Convert.ToDouble(y(factor.columnIndex))
-                    If val_x > val_y Then
-                        ret = 1
-                    ElseIf val_x < val_y Then
-                        ret = -1
-                    Else
-                        ret = 0
-                    End If
+                    ' A cell that is not a number reads as NaN, which Double.CompareTo puts below
+                    ' every number and equal to another NaN.
+                    If Not Double.TryParse(x(factor.columnIndex), val_x) Then val_x = Double.NaN
+                    If Not Double.TryParse(y(factor.columnIndex), val_y) Then val_y = Double.NaN
+                    ret = val_x.CompareTo(val_y)
                 Case sortMethodDefine.utf8
                     buf_x = Nothing
                     buf_y = Nothing
 
                     ' Both cells are encoded as UTF-8 bytes, and memblock(Of Byte).CompareTo
                     ' decides the order.
-                    buf_x = New bytes(encoding.encoding.utf8().GetBytes(x(factor.columnIndex)))
-                    buf_y = New bytes(encoding.encoding.utf8().GetBytes(y(factor.columnIndex)))
+                    ' A missing (Nothing) cell is encoded as "", as the string mode reads it.
+                    buf_x = New bytes(encoding.encoding.utf8().GetBytes(If(x(factor.columnIndex), "")))
+                    buf_y = New bytes(encoding.encoding.utf8().GetBytes(If(y(factor.columnIndex), "")))
 
                     ret = CType(buf_x, memblock(Of Byte)).CompareTo(buf_y)
                 Case Else
