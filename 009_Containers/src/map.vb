@@ -164,6 +164,7 @@ Public Class map(Of keyType As IComparable, valueType)
             ' a map node to fill.
             thisMap.root = DirectCast(root.Clone, map(Of keyType, valueType).node)
             copy(thisMap.root, root)
+            thisMap.nodeCount = nodeCount
         End If
         Return thisMap
     End Function

@@ -116,6 +116,7 @@ Public Class [set](Of keyType As IComparable)
             ' a set node to fill.
             thisSet.root = DirectCast(root.Clone, [set](Of keyType).node)
             copy(thisSet.root, root)
+            thisSet.nodeCount = nodeCount
         End If
         Return thisSet
     End Function

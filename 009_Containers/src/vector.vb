@@ -29,9 +29,9 @@ Public Class vector(Of valueType)
         Return False
     End Function
     Public Sub fill(ByRef dest() As valueType)
-        ' dest is reallocated only when it is too short. A longer dest keeps its own elements past
-        ' _size.
-        If dest.Length < _size Then
+        ' dest is reallocated only when it is Nothing or too short. A longer dest keeps its own
+        ' elements past _size.
+        If dest Is Nothing OrElse dest.Length < _size Then
             ReDim dest(_size - 1)
         End If
         For i As Int32 = 0 To _size - 1
@@ -115,9 +115,10 @@ Public Class vector(Of valueType)
     End Function
     'Unreliable
     Public Function Assign(ByVal index As Int32, ByRef value As valueType) As Boolean
-        ' An index outside the live range is ignored. Assign never grows the vector.
+        ' An index outside the live range is ignored and gives False. Assign never grows the vector.
         If availableIndex(index) Then
             copy(_data(index), value)
+            Return True
         End If
     End Function
 #End Region

@@ -76,12 +76,17 @@ Public Class vectorStringComparer
                     factorDefine.sortMethod = "s"c
             End Select
             'Column index
-            factorDefine.columnIndex = Convert.ToInt32(strright(factor, factorLength - i))
+            ' A column part that is missing or not a number fails the factor.
+            If Int32.TryParse(strright(factor, factorLength - i), factorDefine.columnIndex) = False Then
+                ret = False
+            End If
         Else
             ret = False
         End If
-        'Append
-        factors.push_back(factorDefine)
+        'Append only a factor that parsed, so a failed one takes no part in Compare.
+        If ret Then
+            factors.push_back(factorDefine)
+        End If
 ending:
         Return ret
     End Function
@@ -123,23 +128,20 @@ ending:
         End If
         Select Case factor.sortMethod
             Case "n"c
-                Dim xValue As Double = Convert.ToDouble(x(factor.columnIndex))
-                Dim yValue As Double = Convert.ToDouble(y(factor.columnIndex))
-                If xValue > yValue Then
-                    ret = 1
-                ElseIf xValue < yValue Then
-                    ret = -1
-                Else
-                    ret = 0
-                End If
+                ' A field that is not a number reads as NaN, which Double.CompareTo puts below every
+                ' number and equal to another NaN.
+                Dim xValue, yValue As Double
+                If Double.TryParse(x(factor.columnIndex), xValue) = False Then xValue = Double.NaN
+                If Double.TryParse(y(factor.columnIndex), yValue) = False Then yValue = Double.NaN
+                ret = xValue.CompareTo(yValue)
             Case "u"c
                 Dim xUtf8, yUtf8 As bytes
                 xUtf8 = Nothing
                 yUtf8 = Nothing
                 ' Compares the UTF-8 encodings of the two fields rather than the strings
-                ' themselves.
-                xUtf8 = New bytes(encoding.encoding.utf8.GetBytes(x(factor.columnIndex)))
-                yUtf8 = New bytes(encoding.encoding.utf8.GetBytes(y(factor.columnIndex)))
+                ' themselves. A missing (Nothing) field is encoded as "", as the text mode reads it.
+                xUtf8 = New bytes(encoding.encoding.utf8.GetBytes(If(x(factor.columnIndex), "")))
+                yUtf8 = New bytes(encoding.encoding.utf8.GetBytes(If(y(factor.columnIndex), "")))
                 ret = xUtf8.CompareTo(yUtf8)
             Case Else
                 Dim xValue As String = x(factor.columnIndex)

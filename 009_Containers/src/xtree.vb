@@ -126,6 +126,7 @@ Public MustInherit Class xtree(Of keyType As IComparable)
         Do While iterator.leftChild Is Nothing = False
             iterator = iterator.leftChild
         Loop
+        Return True
     End Function
     Friend Shared Function max(ByRef iterator As TreeNode) As Boolean
         If iterator Is Nothing Then
@@ -134,6 +135,7 @@ Public MustInherit Class xtree(Of keyType As IComparable)
         Do While iterator.rightChild Is Nothing = False
             iterator = iterator.rightChild
         Loop
+        Return True
     End Function
     Friend Shared Sub jmpNode(ByRef iterator As TreeNode, ByVal left As Boolean)
         iterator = findNode(iterator, left)
@@ -201,6 +203,7 @@ Public MustInherit Class xtree(Of keyType As IComparable)
         End If
         iterator = Nothing
         nodeCount -= 1
+        ret = True
         Return ret
     End Function
     'Couldn't be erased when the key is not existed
@@ -298,10 +301,12 @@ Public MustInherit Class xtree(Of keyType As IComparable)
         If dest Is Nothing = False And source Is Nothing = False Then
             If source.leftChild Is Nothing = False Then
                 dest.leftChild = source.leftChild.Clone()
+                dest.leftChild.father = dest
                 copy(dest.leftChild, source.leftChild)
             End If
             If source.rightChild Is Nothing = False Then
                 dest.rightChild = source.rightChild.Clone()
+                dest.rightChild.father = dest
                 copy(dest.rightChild, source.rightChild)
             End If
         End If
