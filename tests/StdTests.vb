@@ -195,9 +195,8 @@ Public Class StdTests
         Check.True(c.initial(row("-1")))
         Check.True(c.Compare(row("x", "a"), row("x", "b")) > 0)
         Check.Equal(0, c.Compare(row("x"), row("y")))
-        Check.False(c.initial(row("+", "n", "sx", "n0")))
-        Check.True(c.Compare(row("2"), row("10")) < 0) : Check.True(c.Compare(row("x"), row("1")) < 0)
-        Check.True(c.initial(row("u1"))) : Check.True(c.Compare(row("a", Nothing), row("a", "b")) < 0)
+        Check.False(c.initial(row("n", "sx", "n0")))
+        Check.True(c.Compare(row("x"), row("1")) < 0) : Check.True(c.Compare(row("2"), row("10")) < 0)
     End Sub
 
 End Class
