@@ -80,6 +80,10 @@ Public Module common
                 lastpos = idx + 1
 
             Else 'start a new pair surrounder
+                ' Text right before the opening surround character is an entity of its own.
+                If lastpos < idx Then
+                    result.push_back(strmid(str, lastpos, idx - lastpos))
+                End If
                 If ignoreSurroundChar Then
                     lastpos = idx + 1
                 Else
@@ -262,14 +266,15 @@ Public Const singleCharSign As Char = "?"
             ' Backtracks: each later occurrence of the character after "*" is tried until the rest
             ' of the pattern matches.
             Do While ((matched = False) AndAlso (nidx <= mlength))
+                ' A "?" after "*" stands for any character of name.
                 If careCase Then
-                    Do While nidx <= mlength AndAlso name(nidx) <> defination(didx)
+                    Do While nidx <= mlength AndAlso name(nidx) <> defination(didx) AndAlso defination(didx) <> singleCharSign
                         nidx = nidx + 1
                     Loop
 
                     nidx = nidx + 1
                 Else
-                    Do While nidx <= mlength AndAlso Char.ToLower(name(nidx)) <> Char.ToLower(defination(didx))
+                    Do While nidx <= mlength AndAlso Char.ToLower(name(nidx)) <> Char.ToLower(defination(didx)) AndAlso defination(didx) <> singleCharSign
                         nidx = nidx + 1
                     Loop
 

@@ -60,16 +60,17 @@ Namespace stringFilter
                     End While
                     Dim matched As Boolean = False
                     ' Backtracking: for each occurrence in name of the char after the '*', the
-                    ' rest of the filter is tried from there, and the first success wins.
+                    ' rest of the filter is tried from there, and the first success wins. A '?'
+                    ' after the '*' stands for any char of name.
                     While j <= nameLen
                         If careCase Then
                             While j <= nameLen
-                                If name(j) = defination(i) Then Exit While
+                                If name(j) = defination(i) OrElse defination(i) = singleCharSign Then Exit While
                                 j += 1
                             End While
                         Else
                             While j <= nameLen
-                                If Char.ToLower(name(j)) = Char.ToLower(defination(i)) Then Exit While
+                                If Char.ToLower(name(j)) = Char.ToLower(defination(i)) OrElse defination(i) = singleCharSign Then Exit While
                                 j += 1
                             End While
                         End If
@@ -99,6 +100,11 @@ Namespace stringFilter
                     i += 1
                     j += 1
                 End If
+            End While
+
+            ' A '*' left at the end of the filter matches no chars.
+            While i < definationLen AndAlso defination(i) = multiCharSign
+                i += 1
             End While
 
             ' A match requires both strings to be used up.
