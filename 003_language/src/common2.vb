@@ -4,8 +4,9 @@ Public Module common2
 
     ''' <summary>
     ''' Each position is tried against every pair in array order, so a later pair sees the text an
-    ''' earlier pair just wrote there. Example: "abc" with ("b","xy") becomes "a" + "xy" + the last
-    ''' 3-1-1=1 character, giving "axyc".
+    ''' earlier pair just wrote there. After a replacement the scan goes on from the last character
+    ''' written, so the written text is not searched again. Example: "abc" with ("b","xy") becomes
+    ''' "a" + "xy" + the last 3-1-1=1 character, giving "axyc".
     ''' </summary>
     Public Sub strrplc2(ByRef str As String, ByRef trans() As pair(Of String, String), Optional ByVal carecase As Boolean = True)
         If trans Is Nothing = False Then
@@ -22,6 +23,7 @@ Public Module common2
                 For s2 As Integer = 0 To trans.Length - 1
                     If strsame(str, s, trans(s2).first, 0, vlen.data(s2), carecase) Then
                         str = strleft(str, s) + trans(s2).second + strright(str, strlen(str) - s - vlen.data(s2))
+                        If strlen(trans(s2).second) > 0 Then s += strlen(trans(s2).second) - 1
                     End If
                 Next
                 s += 1
