@@ -106,7 +106,7 @@ Public Class configuration
     ' With On Error Resume Next, a failed open leaves sr as Nothing. The check below reports it
     ' and treats the file as empty.
     on error resume next
-    Dim sr As New StreamReader(New FileStream(filename, FileMode.Open))
+    Dim sr As New StreamReader(New FileStream(filename, FileMode.Open, FileAccess.Read))
     Dim line As String = Nothing
     Dim first As String = Nothing
     Dim second As String = Nothing
@@ -145,7 +145,7 @@ Public Class configuration
     end sub
 
     Sub read(ByRef filename As String)
-    ' read, data and contain hold the mutex while they touch config.
+    ' read, data, contain and first hold the mutex while they touch config.
     If mutex.WaitOne Then
         __read(filename)
         mutex.ReleaseMutex()
@@ -189,17 +189,20 @@ Public Class configuration
     Dim result As String = Nothing
     Dim pos As std.map(of String, std.vector(of String)).node = Nothing
     
-    pos = config.find(name)
-    ' The default is also returned when the name exists but has no values.
-    If pos IsNot Nothing
-        res = pos.value
-        if res.size > 0 
-            result = res.data(0)
+    If mutex.waitOne()
+        pos = config.find(name)
+        ' The default is also returned when the name exists but has no values.
+        If pos IsNot Nothing
+            res = pos.value
+            if res.size > 0 
+                result = res.data(0)
+            Else
+                result = defaultValue
+            End If
         Else
             result = defaultValue
         End If
-    Else
-        result = defaultValue
+        mutex.releaseMutex
     End If
     
     return result

@@ -106,9 +106,8 @@ Public Class configuration
         ' check below, and a failing line or include does not stop the rest.
         On Error Resume Next
 
-        ' FileMode.Open without an access argument asks for read and write access, so a read-only
-        ' file fails to open and is treated as empty.
-        Dim reader As New StreamReader(New FileStream(filename, FileMode.Open))
+        ' The file is opened for reading only, so a read-only file is read as well.
+        Dim reader As New StreamReader(New FileStream(filename, FileMode.Open, FileAccess.Read))
         Dim first As String = Nothing
         Dim second As String = Nothing
         Dim third As String = Nothing
@@ -197,9 +196,11 @@ Public Class configuration
         Dim items As vector(Of String) = Nothing
         first = Nothing
         Dim n As map(Of String, vector(Of String)).node = Nothing
+        If Not mutex.WaitOne Then Return first
         n = config.find(name)
         If n Is Nothing Then
             first = defaultValue
+            mutex.ReleaseMutex()
             Return first
         End If
 
@@ -210,6 +211,7 @@ Public Class configuration
         Else
             first = defaultValue
         End If
+        mutex.ReleaseMutex()
     End Function
     Sub New()
         config = New map(Of String, vector(Of String))
