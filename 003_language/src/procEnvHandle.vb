@@ -112,7 +112,8 @@ public class procEnvHandle
                 raiseEvent environmentRequired(envs)
                 
                 dim env as std.map(of string, string).node = nothing
-                env = envs.begin()
+                ' With no handler subscribed, envs stays Nothing and nothing is sent back.
+                if not(envs is nothing) then env = envs.begin()
                 
                 while not(env is nothing)
                     iohandle.input(env.key & " " & env.value & vbCrLf)

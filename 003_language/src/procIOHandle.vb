@@ -60,7 +60,9 @@ public class procIOHandle
     end sub
     
     public overloads sub [stop]()
-        process.WaitForExit()
+        ' process_Exited clears process, and then there is nothing left to wait for.
+        dim p as Process = process
+        if not(p is nothing) then p.WaitForExit()
     end sub
     
     ''' <summary>
@@ -71,8 +73,16 @@ public class procIOHandle
         on error Resume Next
         
 
-        dim stdoutresult as string = process.StandardOutput.ReadToEnd()
-        dim stderrresult as string = process.StandardError.ReadToEnd()
+        ' The reader threads read under the same locks, so the drain does not read at the same time
+        ' and comes after what they have pushed.
+        dim stdoutresult as string = nothing
+        dim stderrresult as string = nothing
+        SyncLock process.StandardOutput
+            stdoutresult = process.StandardOutput.ReadToEnd()
+        End SyncLock
+        SyncLock process.StandardError
+            stderrresult = process.StandardError.ReadToEnd()
+        End SyncLock
         process.StandardOutput.Close()
         process.StandardError.Close()
         process = nothing
@@ -123,11 +133,13 @@ public class procIOHandle
         dim oneline as string = nothing
         while not(process is nothing) andalso not process.HasExited
             ' Empty lines are dropped. CrLf is added back so consumers can split on Lf.
-            oneline = process.StandardError.ReadLine()
-            if not isemptystring(oneline) then
-                oneline &= vbCrLf
-                assert(_errstream.push_back(oneline.toCharArray(), 0, -1, true), "_errstream.push_back() returns false.")
-            end if
+            SyncLock process.StandardError
+                oneline = process.StandardError.ReadLine()
+                if not isemptystring(oneline) then
+                    oneline &= vbCrLf
+                    assert(_errstream.push_back(oneline.toCharArray(), 0, -1, true), "_errstream.push_back() returns false.")
+                end if
+            End SyncLock
         end while
         ending:
     end sub
@@ -139,8 +151,10 @@ public class procIOHandle
         while not(process is nothing) andalso not process.HasExited
             ' Reading one char at a time passes partial lines on without waiting for a newline. At
             ' end of stream Read returns -1, ToChar throws, and the thread exits through ending.
-            onechar = convert.toChar(process.StandardOutput.Read())
-            assert(_outstream.push_back(onechar, true), "_outstream.push_back() returns false.")
+            SyncLock process.StandardOutput
+                onechar = convert.toChar(process.StandardOutput.Read())
+                assert(_outstream.push_back(onechar, true), "_outstream.push_back() returns false.")
+            End SyncLock
         end while
         ending:
     end sub

@@ -65,6 +65,8 @@ public module winapi
             if Not isemptystring(Path) then
                 ' With share mode none, no other open of the file succeeds while this handle stays
                 ' open.
+                ' A handle already held is closed first, so a second load does not leave it open.
+                Call reset()
                 handle = CreateFile(Path, readwrite, FILE_SHARE_NONE, IntPtr.Zero, createmode, 0, IntPtr.Zero)
                 if handle.IsInvalid then
                     Call reset()
