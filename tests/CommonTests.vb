@@ -52,6 +52,8 @@ Public Class CommonTests
         Check.Equal(New String() {"""x y""", "z"}, v.dataSeries())
         Check.Equal(New String() {"a", "b"}, sep("a b ", " ", """"))
         Check.Equal(New String() {"ab"}, sep("""ab", " ", """"))
+        ' Text just before an opening quote is an entity of its own.
+        Check.Equal(New String() {"ab", "cd", "e"}, sep("ab""cd"" e", " ", """"))
         Check.Equal(New String() {"a", "b"}, sep("a,,b", ",", Nothing, True))
         Check.Equal(New String() {""}, sep("", ","))
         Check.Equal(New String() {"a b"}, sep("a b", ""))
@@ -68,6 +70,10 @@ Public Class CommonTests
         Dim v As vector(Of String) = Nothing
         common2.strsepar("a,b;", ",;", v)
         Check.Equal(New String() {"a", "b", ""}, v.dataSeries())
+        ' Text a pair writes is not searched again: doubling a quote ends.
+        s = "a""b"
+        Check.True(Threading.Tasks.Task.Run(Sub() common2.strrplc2(s, {pair.make_pair("""", """""")})).Wait(5000))
+        Check.Equal("a""""b", s)
     End Sub
 
     ' L19
@@ -94,6 +100,7 @@ Public Class CommonTests
         Check.Equal(stringFilter.fixUndertermind, stringFilter.stringfilter.fixFilter("ab", "abc"))
         ' A trailing "*" also matches nothing.
         Check.True(stringFilter.stringfilter.fixFilterLite("log*", "log"))
+        Check.True(stringFilter.stringfilter.fixFilterLite("*", ""))
         Check.Equal(stringFilter.fixFalse, stringFilter.stringfilter.fixFilter("-tmp*", "tmp"))
         Check.True(common.fixFilter("-a*", "b"))
         Check.False(common.fixFilter("-a*", "ab"))
@@ -139,6 +146,12 @@ Public Class CommonTests
         Check.Equal("a", c.first("name"))
         Check.Equal("dflt", c.first("empty", "dflt"))
         Check.Equal("dflt", c.first("none", "dflt"))
+        ' A file another reader holds open is still read.
+        Using New FileStream(inc, FileMode.Open, FileAccess.Read, FileShare.Read)
+            c = New configuration()
+            c.read(inc)
+        End Using
+        Check.Equal(New String() {"x", "y"}, c("extra").dataSeries())
         c = New configuration()
         c.read(Path.Combine(dir, "missing.conf"))
         Check.False(c.contain("name"))

@@ -71,6 +71,8 @@ Public Class ProcTests
         Check.True(errDone.WaitOne(10000))
         Check.Equal("name? out:sam" & vbLf, text(outText))
         Check.Equal("err:sam", text(errText).TrimEnd(vbCr, vbLf))
+        ' stop after the exit has cleared process returns at once.
+        h.stop()
     End Sub
 
     ' L25
@@ -98,6 +100,19 @@ Public Class ProcTests
         Check.Equal("got:k1 v1|k2 v2" & vbLf, text(outText))
         waitFor(Function() changed.Count = 2)
         Check.Equal(New String() {"name=a b", "last=1"}, changed.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub procEnvHandleGoesOnWithoutEnvironmentRequiredHandler()
+        Dim env As New procEnvHandle()
+        Dim changed As New List(Of String)
+        AddHandler env.environmentChanged, Sub(ByRef e As pair(Of String, String)) changed.Add(e.first & "=" & e.second)
+        env.iohandle = h
+        env.start()
+        run("printf '%s\n' '" & procEnvHandle.getallenvsPrefix & "' '" & procEnvHandle.setenvPrefix & " k v' >&2")
+        Check.True(errDone.WaitOne(10000))
+        Check.True(waitFor(Function() changed.Count = 1))
+        Check.Equal("k=v", changed(0))
     End Sub
 
     <Fact>
