@@ -76,10 +76,12 @@ Public Class NetTests
         l.Stop()
     End Function
 
-    Private Shared Sub socketPair(ByRef a As TcpClient, ByRef b As TcpClient)
+    Private Shared Sub socketPair(ByRef a As TcpClient, ByRef b As TcpClient, Optional ByVal bufferSize As Integer = 0)
         Dim l As New TcpListener(IPAddress.Loopback, 0)
+        If bufferSize > 0 Then l.Server.ReceiveBufferSize = bufferSize
         l.Start()
         a = New TcpClient
+        If bufferSize > 0 Then a.SendBufferSize = bufferSize
         a.Connect(IPAddress.Loopback, CType(l.LocalEndpoint, IPEndPoint).Port)
         b = l.AcceptTcpClient()
         l.Stop()
@@ -186,6 +188,77 @@ Public Class NetTests
         b.Close()
     End Sub
 
+    ' A peer that stops or leaves partway through a message: receive gives up after holdTime.
+    <Fact>
+    Public Sub receiveGivesUpOnAPartialMessage()
+        Dim a As TcpClient = Nothing, b As TcpClient = Nothing
+        socketPair(a, b)
+        Dim back As netTransData = Nothing
+        For Each part In {"   5", "               5ab"}
+            Dim frame = Text.Encoding.ASCII.GetBytes(part)
+            b.GetStream().Write(frame, 0, frame.Length)
+            If part.Length > 4 Then b.Close()
+            Dim r = Threading.Tasks.Task.Run(Function() tcpTransBase.receive(a, back, 500, False))
+            Check.True(r.Wait(3000))
+            Check.False(r.Result)
+        Next
+        a.Close()
+    End Sub
+
+    ' To a peer that reads nothing, a message larger than the socket buffers fails within about
+    ' holdTime, however long the message.
+    <Fact>
+    Public Sub sendToAStalledPeerEndsWithinHoldTime()
+        Dim a As TcpClient = Nothing, b As TcpClient = Nothing
+        socketPair(a, b, 1)
+        Dim d As New netTransData
+        d.insert(New String("x"c, 20000))
+        Dim r = Threading.Tasks.Task.Run(Function() tcpTransBase.send(a, d, 500))
+        Check.True(r.Wait(4000))
+        Check.False(r.Result)
+        a.Close()
+        b.Close()
+    End Sub
+
+    ' A length header that is not a number, or is negative: the server closes that connection,
+    ' frees its slot and serves on.
+    <Fact>
+    Public Sub serverDropsABadHeaderAndServesOn()
+        Using s As New serverRun(Sub(ByRef h As tcpServer.talkHandle, first As Boolean) h.return(h.receiveData))
+            For Each head In {"             abc", "              -1"}
+                Using c As New TcpClient("127.0.0.1", s.port)
+                    Dim frame = Text.Encoding.ASCII.GetBytes(head)
+                    c.GetStream().Write(frame, 0, frame.Length)
+                    c.GetStream().ReadTimeout = 3000
+                    Check.Equal(0, c.GetStream().Read(frame, 0, 1))
+                End Using
+            Next
+            Dim sw = Diagnostics.Stopwatch.StartNew()
+            Do While s.server.connCount > 0 AndAlso sw.ElapsedMilliseconds < 3000
+                Thread.Sleep(50)
+            Loop
+            Check.Equal(0, s.server.connCount)
+            Dim t As New tcpTalk
+            t.holdTime = 3000
+            t.sendData.insert("still")
+            t.host = "127.0.0.1"
+            t.port = s.port
+            Check.True(t.talk())
+            Check.Equal("still", t.receiveData.take(Of String)(0))
+            t.resetConnection()
+        End Using
+    End Sub
+
+    ' When accepting fails, no connection is counted, so stop returns.
+    <Fact>
+    Public Sub stopReturnsAfterAcceptFails()
+        Dim s As New serverRun(Nothing)
+        s.server.tcpListener.Server.Close()
+        Thread.Sleep(300)
+        Check.Equal(0, s.server.connCount)
+        Check.True(Threading.Tasks.Task.Run(AddressOf s.Dispose).Wait(3000))
+    End Sub
+
     ' L29
     <Fact>
     Public Sub httpHelpers()
@@ -206,6 +279,23 @@ Public Class NetTests
             Check.False(readHttpWeb(h.url & "missing", result, requestTimes:=1))
             Check.Equal("", result)
         End Using
+        Dim cutResult As String = Nothing
+        ' The server leaves before the last chunk of the body: a failure.
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim cut = Threading.Tasks.Task.Run(Sub()
+                                               Using c = l.AcceptTcpClient()
+                                                   Dim buff(4095) As Byte, got = 0
+                                                   Do Until Text.Encoding.ASCII.GetString(buff, 0, got).Contains(vbCrLf & vbCrLf)
+                                                       got += c.GetStream().Read(buff, got, buff.Length - got)
+                                                   Loop
+                                                   Dim r = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Transfer-Encoding: chunked" & vbCrLf & vbCrLf & "3" & vbCrLf & "abc" & vbCrLf)
+                                                   c.GetStream().Write(r, 0, r.Length)
+                                               End Using
+                                           End Sub)
+        Check.False(readHttpWeb("http://127.0.0.1:" & CType(l.LocalEndpoint, IPEndPoint).Port & "/", cutResult, requestTimes:=1))
+        Check.Equal("", cutResult)
+        l.Stop()
         Check.True(availableHttpAddress("https://x"))
         Check.False(availableHttpAddress("https://x", False))
         Check.False(availableHttpAddress("ftp://x"))
@@ -223,6 +313,7 @@ Public Class NetTests
             Using h As New httpRun
                 Check.True(saveWebToMHT(h.url & "page", file))
                 Check.False(saveWebToMHT(h.url & "missing", IO.Path.GetTempPath() & "none.mht"))
+                Check.False(saveWebToMHT(h.url & "page", IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"), "x.mht")))
             End Using
             Dim saved = IO.File.ReadAllText(file)
             Check.Contains("multipart/related", saved)

@@ -93,7 +93,7 @@ End Function
 Public Function send(ByRef host As String, ByVal port As Int32, ByRef data As netTransData) As Boolean
     Me.host = host
     Me.port = port
-    _data = data
+    sendData = data
 
     Return send()
 End Function
@@ -103,6 +103,7 @@ Public Function send() As Boolean
     If _tcpClient Is Nothing OrElse Not _tcpClient.Client.Connected OrElse ticksToMilliseconds(Now.Ticks) - _startTime > livetime Then
         resetConnection()
         _tcpClient.Connect(_host, _port)
+        If Not _tcpClient.Client.Connected Then Return False
     End If
 
     _startTime = ticksToMilliseconds(Now.Ticks)

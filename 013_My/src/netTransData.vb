@@ -56,7 +56,7 @@ Public Class netTransData
     End Function
 
     ''' <summary>
-    ''' Decodes one field from start up to [end] inclusive and stops after the first unescaped 0.
+    ''' Decodes one field from start up to, not including, [end] and stops after the first unescaped 0.
     ''' start is ByRef and is left just past that separator, so repeated calls walk field by field.
     ''' A lone 255 as the last byte is dropped.
     ''' </summary>
@@ -67,13 +67,13 @@ Public Class netTransData
         buff.size = value.Length
         Dim result As Byte, i As Integer
         i = 0
-        For start = start To [end]
+        For start = start To [end] - 1
             If start >= value.Length Then Exit For
             result = value(start)
             Select Case result
                 Case escapeChar
                     start = start + 1
-                    If start >= value.Length Then Exit For
+                    If start >= [end] OrElse start >= value.Length Then Exit For
                     buff.at(i) = value(start)
                     i = i + 1
                 Case stopChar
@@ -129,13 +129,14 @@ Public Class netTransData
 
     Public Function take(ByVal index As Integer, ByRef value As Object) As Boolean
         Dim result As bytes = take(index)
+        If result Is Nothing Then Return False
         Dim buff As bytes = New bytes(result)
-        If buff Is Nothing Then Return False
-        ' The field is read back as UTF-8 text. True is returned even when there is no data, and
-        ' value is then left unchanged.
+        ' The field is read back as UTF-8 text; a field with no data reads as "".
         If Not buff.data Is Nothing Then
             Dim text As String = Encoding.UTF8.GetString(buff.data, 0, buff.size)
             value = text
+        Else
+            value = ""
         End If
         Return True
     End Function

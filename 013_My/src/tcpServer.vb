@@ -231,9 +231,12 @@ Public Class tcpServer
         End Get
         Set(ByVal value As Integer)
             ' Changing the port while a listener exists stops the server and waits for its
-            ' connections first. The new listener binds every local address and does not listen
-            ' until start.
-            If Not _tcpListener Is Nothing Then reset()
+            ' connections first; holdTime, maxConnCount and livetime are kept. The new listener
+            ' binds every local address and does not listen until start.
+            If Not _tcpListener Is Nothing Then
+                [stop]()
+                _extsignal = False
+            End If
             _port = value
             _tcpListener = New tcpListener2(Net.IPAddress.Any, _port)
         End Set
@@ -258,7 +261,8 @@ Public Class tcpServer
 
     ''' <summary>
     ''' Thread body for one connection. The idle timer restarts on each message. The loop ends on
-    ''' the stop signal or after livetime ms without a message, and then reset frees the slot.
+    ''' the stop signal, after livetime ms without a message, or once the connection is closed
+    ''' (receive closes it on a bad length header), and then reset frees the slot.
     ''' </summary>
     Protected Friend Sub createHandle(ByVal _tcpClient As Object)
         Dim client As TcpClient = CType(_tcpClient, TcpClient)
@@ -276,7 +280,7 @@ Public Class tcpServer
                 firstconnect = False
             Else
                 sleep(defaultWaitTime)
-                If ticksToMilliseconds(Now.Ticks) - st > livetime Then Exit While
+                If Not handle._client.Client.Connected OrElse ticksToMilliseconds(Now.Ticks) - st > livetime Then Exit While
             End If
         End While
         handle.reset()
@@ -298,14 +302,15 @@ Public Class tcpServer
                 While Not _extsignal AndAlso _tcpListener.Active
                     If _tcpListener.Pending Then
                         If _mutex.WaitOne Then
-                            ' Pending is checked again under the mutex, and connCount rises while
-                            ' the mutex is still held. The new thread's reset needs the same
-                            ' mutex, so its decrement cannot come before this increment. At the
-                            ' limit the connection stays queued until a slot frees.
+                            ' Pending is checked again under the mutex, and connCount rises, once
+                            ' the thread has started, while the mutex is still held. The new
+                            ' thread's reset needs the same mutex, so its decrement cannot come
+                            ' before this increment. At the limit the connection stays queued
+                            ' until a slot frees.
                             If _tcpListener.Pending And _connCount < _maxConnCount Then
                                 thr = New Threading.Thread(AddressOf createHandle)
                                 thr.Start(_tcpListener.AcceptTcpClient)
-                                _connCount += 1
+                                If thr.IsAlive Then _connCount += 1
                             End If
                             _mutex.ReleaseMutex()
                         End If

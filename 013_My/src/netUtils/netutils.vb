@@ -71,6 +71,9 @@ Namespace netUtils
             ' i below requestTimes after the loop means one attempt succeeded.
             If i < requestTimes Then
                 _errorHandle.raiseError("get response from server, url = " & address, errorHandle.errorType.information, ChrW(0), False, 0)
+                ' A failed attempt above leaves its error in Err; from here Err tells whether the
+                ' body was read whole.
+                Err.Clear()
                 ' With no encoding given, StreamReader defaults to UTF-8 and detects a byte order
                 ' mark.
                 If encoding Is Nothing Then
@@ -81,7 +84,7 @@ Namespace netUtils
                 copy(result, sr.ReadToEnd)
                 closestream(sr)
                 wb.Close()
-                Return True
+                Return Err.Number = 0
             Else
                 _errorHandle.raiseError("no response from server, url = " & address, errorHandle.errorType.exception, ChrW(0), False, 0)
                 If Not wb Is Nothing Then wb.Close()
@@ -99,7 +102,7 @@ Namespace netUtils
             ' exists.
             e.CreateMHTMLBody(address, CdoMHTMLFlags.cdoSuppressAll, "", "")
             e.GetStream().SaveToFile(outputFile, SaveOptionsEnum.adSaveCreateOverWrite)
-            Return Not (e.GetStream() Is Nothing)
+            Return Err.Number = 0 AndAlso Not (e.GetStream() Is Nothing)
         End Function
 
         Public Function urlencode(ByRef s As String, Optional ByRef e As System.Text.Encoding = Nothing) As String

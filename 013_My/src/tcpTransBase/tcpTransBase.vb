@@ -26,7 +26,9 @@ Private Function writeStream(ByRef stream As NetworkStream, ByRef buff() As Byte
         Return False
     End If
     If size = 0 Then Return True
-    stream.WriteTimeout = CInt(size * defaultSleepTime / defaultSleepTime) 'send out average rate 1KB/s
+    ' The write may take what is left of holdTime, so a write that times out (part of it may have
+    ' gone out) has used up the time and is not sent again.
+    stream.WriteTimeout = CInt(Math.Max(1L, holdTime - (ticksToMilliseconds(Now.Ticks) - startTime)))
     Do
         Try
             stream.Write(buff, 0, size)
@@ -62,15 +64,15 @@ Public Function send(ByRef tcpClient As TcpClient, ByRef data As netTransData, B
         sentDataSizePrefixBuffer = System.Text.Encoding.ASCII.GetBytes(fixLengthString(dataBuffLen.ToString, dataSizePrefixLength))
         If writeStream(tn, sentDataSizePrefixBuffer, dataSizePrefixLength, startTime, holdTime) Then
             If Not writeStream(tn, sendDataBuffer, dataBuffLen, startTime, holdTime) Then
-                _errorHandle.raiseError(errorHandle.displayMode.silent, "failed to send data to " & tcpClient.Client.RemoteEndPoint.ToString, errorHandle.errorType.general, ControlChars.NullChar, False, 0)
+                _errorHandle.raiseError(errorHandle.displayMode.silent, "failed to send data to " & Convert.ToString(tcpClient.Client.RemoteEndPoint), errorHandle.errorType.general, ControlChars.NullChar, False, 0)
                 Return False
             End If
         Else
-            _errorHandle.raiseError(errorHandle.displayMode.silent, "failed to send head information, skip send to " & tcpClient.Client.RemoteEndPoint.ToString, errorHandle.errorType.general, ControlChars.NullChar, False, 0)
+            _errorHandle.raiseError(errorHandle.displayMode.silent, "failed to send head information, skip send to " & Convert.ToString(tcpClient.Client.RemoteEndPoint), errorHandle.errorType.general, ControlChars.NullChar, False, 0)
             Return False
         End If
     Else
-        _errorHandle.raiseError(errorHandle.displayMode.silent, "client is not connected to " & tcpClient.Client.RemoteEndPoint.ToString, errorHandle.errorType.general, ControlChars.NullChar, False, 0)
+        _errorHandle.raiseError(errorHandle.displayMode.silent, "client is not connected to " & Convert.ToString(tcpClient.Client.RemoteEndPoint), errorHandle.errorType.general, ControlChars.NullChar, False, 0)
         Return False
     End If
 
@@ -106,6 +108,7 @@ retryRead:
                 Exit Do
             End Try
         Else
+            If ticksToMilliseconds(Now.Ticks) - startTime >= holdTime Then Return False
             sleep(defaultSleepTime)
         End If
     Loop
@@ -136,8 +139,8 @@ Public Function receive(ByRef tcpClient As TcpClient, ByRef data As netTransData
         Loop
         If ticksToMilliseconds(Now.Ticks) - startTime < holdTime Then
             If readStream(tn, receiveDataBuffer, dataSizePrefixLength, startTime, holdTime) Then
-                dataBuffLen = Convert.ToInt32(System.Text.Encoding.ASCII.GetString(receiveDataBuffer, 0, dataSizePrefixLength))
-                If dataBuffLen < 0 Then
+                If Not Int32.TryParse(System.Text.Encoding.ASCII.GetString(receiveDataBuffer, 0, dataSizePrefixLength), dataBuffLen) _
+                    OrElse dataBuffLen < 0 Then
                     tcpClient.Close()
                     Return False
                 End If
@@ -145,11 +148,11 @@ Public Function receive(ByRef tcpClient As TcpClient, ByRef data As netTransData
                     data.import(receiveDataBuffer, 0, dataBuffLen)
                     Return True
                 Else
-                    _errorHandle.raiseError(errorHandle.displayMode.silent, "failed to receive data from " & tcpClient.Client.RemoteEndPoint.ToString, errorHandle.errorType.general, ControlChars.NullChar, False, 0)
+                    _errorHandle.raiseError(errorHandle.displayMode.silent, "failed to receive data from " & Convert.ToString(tcpClient.Client.RemoteEndPoint), errorHandle.errorType.general, ControlChars.NullChar, False, 0)
                     Return False
                 End If
             Else
-                _errorHandle.raiseError(errorHandle.displayMode.silent, "failed to receive head information, skip receive from " & tcpClient.Client.RemoteEndPoint.ToString, errorHandle.errorType.general, ControlChars.NullChar, False, 0)
+                _errorHandle.raiseError(errorHandle.displayMode.silent, "failed to receive head information, skip receive from " & Convert.ToString(tcpClient.Client.RemoteEndPoint), errorHandle.errorType.general, ControlChars.NullChar, False, 0)
                 Return False
             End If
         Else
@@ -160,7 +163,7 @@ Public Function receive(ByRef tcpClient As TcpClient, ByRef data As netTransData
         End If
     End If
 
-    _errorHandle.raiseError(errorHandle.displayMode.silent, "client is not connected to " & tcpClient.Client.RemoteEndPoint.ToString, errorHandle.errorType.general, ControlChars.NullChar, False, 0)
+    _errorHandle.raiseError(errorHandle.displayMode.silent, "client is not connected to " & Convert.ToString(tcpClient.Client.RemoteEndPoint), errorHandle.errorType.general, ControlChars.NullChar, False, 0)
     Return False
 End Function
 
