@@ -71,9 +71,10 @@ Public Class netTransData
             buff = New bytes
             buff.size = value.Length
             Dim cnt As Integer = 0
-            For start = start To [end]
+            For start = start To [end] - 1
                 If value(start) = escapeChar Then
                     start += 1
+                    If start >= [end] Then Exit For
                     buff.set_at(cnt, value(start))
                     cnt += 1
                 ElseIf value(start) = stopChar Then
@@ -146,12 +147,13 @@ Public Class netTransData
 
   
     Public Function take(ByVal index As Integer, ByRef value As Object) As Boolean
-        Dim buff As bytes = New bytes(take(index))
+        Dim buff As bytes = take(index)
         Dim str As String
         If buff Is Nothing Then
             Return False
         ElseIf buff.data Is Nothing Then
             ' empty string
+            value = ""
             Return True
         Else
             str = System.Text.Encoding.Unicode.GetString(buff.data, 0, buff.size)
@@ -243,9 +245,11 @@ Public Class netTransData
 
     Public Sub clone(ByRef value As netTransData)
         ' we treat this class as a vector of bytes
-        If value Is Nothing Then
+        If value Is Nothing OrElse value Is Me Then
             ' do nothing
         Else
+            ' the fields held before are replaced, not kept
+            clear()
             Dim cnt As Integer
             For cnt = 0 To value._field.size - 1
                 insert(value._field.data(cnt))

@@ -166,18 +166,20 @@ Public Class tcpServer
     Friend tcpClient As TcpClient
 
 
-    Friend Sub createHandle()
+    Friend Sub createHandle(ByVal client As Object)
         Dim handle As talkHandle = Nothing
         handle = New talkHandle
-        handle.client = Me.tcpClient
+        handle.client = CType(client, TcpClient)
         handle.caller = Me
 
 
         If handle.__receive() Then
-            _connCount += 1
+            Interlocked.Increment(_connCount)
             RaiseEvent receive(handle)
+            Interlocked.Decrement(_connCount)
             'detect if any error occours later
         Else
+            CType(client, TcpClient).Close()
             handle = Nothing
         End If
 
@@ -197,9 +199,9 @@ Public Class tcpServer
                     If _mutex.WaitOne Then
                         If _tcpListener.Pending() And _connCount < _maxConnCount Then
 
-                            tcpClient = _tcpListener.AcceptTcpClient
                             thd = New Thread(AddressOf createHandle)
-                            thd.Start()
+                            ' the client goes to its own thread; a failed accept starts none
+                            thd.Start(_tcpListener.AcceptTcpClient)
                         Else
                             'abort
                         End If

@@ -109,7 +109,8 @@ Public Class tcpTalk
         Try
             _tcpClient.Connect(_host, _port)
         Catch ex As Exception
-            'dismiss
+            ' a refused or failed connect will not come later
+            Return False
         End Try
 
         _startTime = ticksToMilliseconds(Now.Ticks)

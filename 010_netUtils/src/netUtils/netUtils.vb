@@ -116,6 +116,8 @@ Namespace netUtils
             If cnt < requestTimes Then
                 ' can get response from server
                 raiseError("get response from server, url = " + address, errorType.information)
+                ' a failed request above leaves its error in Err; from here Err tells if the body was read whole
+                Err.Clear()
 
                 If encoding Is Nothing Then
                     readstream = New StreamReader(response.GetResponseStream)
@@ -128,7 +130,7 @@ Namespace netUtils
                 closestream(readstream)
                 ' finished
                 response.Close()
-                Return True
+                Return Err.Number = 0
             End If
             ' no response
             ' output alert
@@ -143,11 +145,13 @@ Namespace netUtils
         End Function
 
         Public Function urlencode(ByRef s As String, Optional ByRef e As System.Text.Encoding = Nothing) As String
+            If e IsNot Nothing Then Return System.Web.HttpUtility.UrlEncode(s, e)
             Return Uri.EscapeDataString(s)
 
         End Function
 
         Public Function urldecode(ByRef s As String, Optional ByRef e As System.Text.Encoding = Nothing) As String
+            If e IsNot Nothing Then Return System.Web.HttpUtility.UrlDecode(s, e)
             Return Uri.UnescapeDataString(s)
 
         End Function

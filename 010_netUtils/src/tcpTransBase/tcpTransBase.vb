@@ -75,14 +75,14 @@ Namespace tcpTransBase
                                        errorType.information)
                             Return True
                         Else
-                            raiseError(displayMode.none, "failed to send data to " + tcpClient.Client.RemoteEndPoint.ToString(), _
+                            raiseError(displayMode.none, "failed to send data to " + Convert.ToString(tcpClient.Client.RemoteEndPoint), _
                                        errorType.warning)
                             Return False
                         End If
                     Else
                         'head write faild
                         raiseError(displayMode.none, "failed to send head information, skip send to " + _
-                                   tcpClient.Client.RemoteEndPoint.ToString(), _
+                                   Convert.ToString(tcpClient.Client.RemoteEndPoint), _
                                    errorType.warning)
                         Return False
                     End If
@@ -109,6 +109,8 @@ Namespace tcpTransBase
                     Try
 
                         Dim rSize As Integer = stream.Read(buff, cnt, size - cnt)
+                        ' 0 means the peer has closed the connection
+                        If rSize = 0 Then Return False
                         cnt += rSize
                     Catch ex As Exception
                         readStream = False
@@ -176,13 +178,13 @@ Namespace tcpTransBase
                                       errorType.information)
                         Return True
                     Else
-                        raiseError(displayMode.none, "failed to receive data from " + tcpClient.Client.RemoteEndPoint.ToString(), _
+                        raiseError(displayMode.none, "failed to receive data from " + Convert.ToString(tcpClient.Client.RemoteEndPoint), _
                                    errorType.warning)
                         Return False
 
                     End If
                 Else
-                    raiseError(displayMode.none, "failed to receive head information, skip receive from " + tcpClient.Client.RemoteEndPoint.ToString(), _
+                    raiseError(displayMode.none, "failed to receive head information, skip receive from " + Convert.ToString(tcpClient.Client.RemoteEndPoint), _
                                    errorType.warning)
                     ' read head faild
                     Return False
