@@ -145,20 +145,20 @@ Partial Public Class heap(Of valueType As IComparable)
     ''' 弹出最上面的，保证小的在上面
     ''' </summary>
     Public Function pop(ByRef value As valueType) As Integer
-        Dim obj As valueType = Nothing
+        Dim tail As valueType = Nothing
         If Me.empty() Then
             Return heap(Of valueType).npos
         End If
-        value = Me._data(0)
+        value = Me._data(head)
         ' The last element refills the root and is then sifted down.
-        obj = Me._data(Me._data.size() - 1)
+        tail = Me._data(Me._data.size() - 1)
         ' Removing first means a one-element heap ends empty and nothing is written back to slot
         ' 0.
         Me._data.pop_back() '在这执行会保持向量有删除的部分，避免后续节点空缺的情况
         '规定size >= 0
         If Not Me.empty() Then
-            Me._data(0) = obj
-            down(0)
+            Me._data(head) = tail
+            down(head)
         End If
         Return head
     End Function
@@ -242,7 +242,7 @@ Partial Public Class heap(Of valueType As IComparable)
     ''' 头位置
     ''' </summary>
     Public Function begin() As Integer
-        Return 0
+        Return head
     End Function
 
     ''' <summary>
@@ -257,16 +257,16 @@ Partial Public Class heap(Of valueType As IComparable)
     ''' 通过指定下标更新，逻辑简化为重新插入
     ''' </summary>
     Public Function update(ByVal index As Integer, ByRef value As valueType) As Integer
-        Dim obj As Integer = Nothing
+        Dim newIndex As Integer
         If availableIndex(index) Then
             Me._data(index) = value
             ' A changed value moves either up or down. Down is tried only if up left it in place.
             ' The result is the final index, or npos for a bad index.
-            obj = up(index)
-            If obj = index Then
-                obj = down(index)
+            newIndex = up(index)
+            If newIndex = index Then
+                newIndex = down(index)
             End If
-            Return obj
+            Return newIndex
         End If
         Return npos
     End Function

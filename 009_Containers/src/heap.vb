@@ -80,7 +80,7 @@ Public Class heap(Of valueType As IComparable)
         Dim swapIndex As Integer
         Dim leftChildIndex As Integer
         Dim rightChildIndex As Integer
-        While 1
+        While True
             swapIndex = index
             leftChildIndex = leftChild(index)
             rightChildIndex = rightChild(index)
@@ -145,7 +145,7 @@ Public Class heap(Of valueType As IComparable)
             _data(head) = tail
             down(head)
         End If
-        Return 0
+        Return head
     End Function
 
     ''' <summary>
