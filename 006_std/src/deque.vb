@@ -126,7 +126,7 @@ Public Class deque(Of valueT)
     ''' 查找指定数量位置的数据，头部的数据为0
     ''' </summary>
     Protected Friend Function find(ByVal index As Integer) As node
-        Dim newNode As node = Nothing
+        Dim it As node = Nothing
         ' An index outside 0..size-1 yields Nothing, and at, insert and erase all pass that
         ' through.
         If Not Me.availableIndex(index) Then
@@ -137,21 +137,21 @@ Public Class deque(Of valueT)
         ' = 2 steps; index 5 starts at the front and takes 5 steps.
         If index <= Me._size \ 2 Then
             '从前往后找
-            newNode = Me._front
+            it = Me._front
             Do While index > 0
-                newNode = newNode.next
+                it = it.next
                 index -= 1
             Loop
         Else
             '从后往前找
-            newNode = Me._back
+            it = Me._back
             index = Me._size - index - 1
             Do While index > 0
-                newNode = newNode.last
+                it = it.last
                 index -= 1
             Loop
         End If
-        Return newNode
+        Return it
     End Function
 
     ''' <summary>
