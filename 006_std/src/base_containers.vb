@@ -425,7 +425,7 @@ Public Class vectorStringComparer
     Protected Friend Function parseFactor(ByRef factor As String) As Boolean
         Dim ret As Boolean = True,
             i, leng As Integer,
-            buf As New factorDefine
+            parsed As New factorDefine
 
         leng = strlen(factor)
         If isemptystring(factor) Then
@@ -434,13 +434,13 @@ Public Class vectorStringComparer
             i = 0
 
             If factor.Chars(i) = "+"c Then
-                buf.ascend = True
+                parsed.ascend = True
                 i += 1
             ElseIf factor.Chars(i) = "-"c Then
-                buf.ascend = False
+                parsed.ascend = False
                 i += 1
             Else
-                buf.ascend = True
+                parsed.ascend = True
             End If
 
             ' A factor made only of a sign has no column, so parsing reports failure.
@@ -449,27 +449,27 @@ Public Class vectorStringComparer
                 ' it is read as part of the column number.
                 Select Case Char.ToLower(factor.Chars(i))
                     Case sortMethodDefine.string
-                        buf.sortMethod = sortMethodDefine.string
+                        parsed.sortMethod = sortMethodDefine.string
                         i += 1
                     Case sortMethodDefine.number
-                        buf.sortMethod = sortMethodDefine.number
+                        parsed.sortMethod = sortMethodDefine.number
                         i += 1
                     Case sortMethodDefine.utf8
-                        buf.sortMethod = sortMethodDefine.utf8
+                        parsed.sortMethod = sortMethodDefine.utf8
                         i += 1
                     Case Else
                         ' 預設按 string 排序
-                        buf.sortMethod = sortMethodDefine.string
+                        parsed.sortMethod = sortMethodDefine.string
                 End Select
 
                 ' A column part that is missing or not a number fails the factor.
-                If Not Integer.TryParse(strright(factor, leng - i), buf.columnIndex) Then ret = False
+                If Not Integer.TryParse(strright(factor, leng - i), parsed.columnIndex) Then ret = False
             Else
                 ret = False
             End If
 
             ' A failed factor is not kept, so it takes no part in Compare.
-            If ret Then factors.push_back(buf)
+            If ret Then factors.push_back(parsed)
         End If
 
         Return ret
@@ -520,16 +520,13 @@ Public Class vectorStringComparer
                     If Not Double.TryParse(y(factor.columnIndex), val_y) Then val_y = Double.NaN
                     ret = val_x.CompareTo(val_y)
                 Case sortMethodDefine.utf8
-                    buf_x = Nothing
-                    buf_y = Nothing
-
                     ' Both cells are encoded as UTF-8 bytes, and memblock(Of Byte).CompareTo
                     ' decides the order.
                     ' A missing (Nothing) cell is encoded as "", as the string mode reads it.
                     buf_x = New bytes(encoding.encoding.utf8().GetBytes(If(x(factor.columnIndex), "")))
                     buf_y = New bytes(encoding.encoding.utf8().GetBytes(If(y(factor.columnIndex), "")))
 
-                    ret = CType(buf_x, memblock(Of Byte)).CompareTo(buf_y)
+                    ret = buf_x.CompareTo(buf_y)
                 Case Else
                     str_x = x(factor.columnIndex)
                     str_y = y(factor.columnIndex)

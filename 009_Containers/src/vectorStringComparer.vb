@@ -41,7 +41,7 @@ Public Class vectorStringComparer
     ''' </summary>
     Friend Function parseFactor(ByRef factor As String) As Boolean
         Dim ret As Boolean = True
-        Dim factorDefine As New factorDefine
+        Dim parsed As New factorDefine
         Dim i, factorLength As Int32
         'Factor define: [+|-][s|n|u]<columnIndex>
         factorLength = strlen(factor)
@@ -52,32 +52,32 @@ Public Class vectorStringComparer
         i = 0
         'Ascend
         If factor(i) = "+"c Then
-            factorDefine.ascend = True
+            parsed.ascend = True
             i += 1
         ElseIf factor(i) = "-"c Then
-            factorDefine.ascend = False
+            parsed.ascend = False
             i += 1
         Else
-            factorDefine.ascend = True
+            parsed.ascend = True
         End If
         'Sort method
         If i < factorLength Then
             Select Case Char.ToLower(factor(i))
-                Case "s"c
-                    factorDefine.sortMethod = "s"c
+                Case sortMethodDefine.string
+                    parsed.sortMethod = sortMethodDefine.string
                     i += 1
-                Case "n"c
-                    factorDefine.sortMethod = "n"c
+                Case sortMethodDefine.number
+                    parsed.sortMethod = sortMethodDefine.number
                     i += 1
-                Case "u"c
-                    factorDefine.sortMethod = "u"c
+                Case sortMethodDefine.utf8
+                    parsed.sortMethod = sortMethodDefine.utf8
                     i += 1
                 Case Else
-                    factorDefine.sortMethod = "s"c
+                    parsed.sortMethod = sortMethodDefine.string
             End Select
             'Column index
             ' A column part that is missing or not a number fails the factor.
-            If Int32.TryParse(strright(factor, factorLength - i), factorDefine.columnIndex) = False Then
+            If Int32.TryParse(strright(factor, factorLength - i), parsed.columnIndex) = False Then
                 ret = False
             End If
         Else
@@ -85,7 +85,7 @@ Public Class vectorStringComparer
         End If
         'Append only a factor that parsed, so a failed one takes no part in Compare.
         If ret Then
-            factors.push_back(factorDefine)
+            factors.push_back(parsed)
         End If
 ending:
         Return ret
@@ -127,17 +127,15 @@ ending:
             GoTo ending
         End If
         Select Case factor.sortMethod
-            Case "n"c
+            Case sortMethodDefine.number
                 ' A field that is not a number reads as NaN, which Double.CompareTo puts below every
                 ' number and equal to another NaN.
                 Dim xValue, yValue As Double
                 If Double.TryParse(x(factor.columnIndex), xValue) = False Then xValue = Double.NaN
                 If Double.TryParse(y(factor.columnIndex), yValue) = False Then yValue = Double.NaN
                 ret = xValue.CompareTo(yValue)
-            Case "u"c
+            Case sortMethodDefine.utf8
                 Dim xUtf8, yUtf8 As bytes
-                xUtf8 = Nothing
-                yUtf8 = Nothing
                 ' Compares the UTF-8 encodings of the two fields rather than the strings
                 ' themselves. A missing (Nothing) field is encoded as "", as the text mode reads it.
                 xUtf8 = New bytes(encoding.encoding.utf8.GetBytes(If(x(factor.columnIndex), "")))
@@ -164,7 +162,7 @@ ending:
     End Function
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Int32 Implements IComparer.Compare
         On Error Resume Next
-        Dim ret, retTemp As Int32
+        Dim ret As Int32
         Dim xVector, yVector As vector(Of String)
         ' Preset to Nothing so that, with errors resumed, an object that is not a vector(Of
         ' String) leaves the variable Nothing and the pair compares as 0.
@@ -174,8 +172,7 @@ ending:
         yVector = y
         If (xVector Is Nothing = False) And (yVector Is Nothing = False) And factors Is Nothing = False Then
             For i As Int32 = 0 To factors.size() - 1
-                retTemp = comparelite(xVector, yVector, factors(i))
-                ret = retTemp
+                ret = comparelite(xVector, yVector, factors(i))
                 ' A nonzero result ends the loop. If every factor ties, the result is 0.
                 If ret Then
                     Exit For
