@@ -84,7 +84,7 @@ Public Class map(Of keyType As IComparable, valueType)
             obj = that
             Me.copy(obj._key, obj._value)
             '重新设置符号，虚函数的存在
-            Me._sign = DirectCast(that, map(Of keyType, valueType).node)._sign
+            Me._sign = obj._sign
             Return True
         End Function
 
@@ -123,9 +123,7 @@ Public Class map(Of keyType As IComparable, valueType)
         ''' 克隆生成新的节点
         ''' </summary>
         Public Overrides Function Clone() As Object
-            Dim obj As map(Of keyType, valueType).node = Nothing
-            obj = New map(Of keyType, valueType).node(Me)
-            Return obj
+            Return New map(Of keyType, valueType).node(Me)
         End Function
     End Class
 

@@ -66,7 +66,7 @@ Public Class map(Of keyType As IComparable, valueType)
             copy(nodeTemp._key, nodeTemp._value)
             ' copy has just recomputed _sign from the key. It is then overwritten with the
             ' source's stored sign, so both nodes order the same.
-            _sign = (DirectCast(that, node))._sign
+            _sign = nodeTemp._sign
             Return True
         End Function
         ''' <summary>
@@ -99,8 +99,7 @@ Public Class map(Of keyType As IComparable, valueType)
         End Function
 
         Public Overrides Function Clone() As Object
-            Dim thisNode As New node(Me)
-            Return thisNode
+            Return New node(Me)
         End Function
     End Class
 
@@ -157,15 +156,15 @@ Public Class map(Of keyType As IComparable, valueType)
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Overrides Function Clone() As Object
-        Dim thisMap As map(Of keyType, valueType) = Nothing
-        thisMap = New map(Of keyType, valueType)
+        Dim result As map(Of keyType, valueType) = Nothing
+        result = New map(Of keyType, valueType)
         If root IsNot Nothing Then
             ' An empty map clones to an empty map. Otherwise the root is cloned first so copy has
             ' a map node to fill.
-            thisMap.root = DirectCast(root.Clone, map(Of keyType, valueType).node)
-            copy(thisMap.root, root)
-            thisMap.nodeCount = nodeCount
+            result.root = DirectCast(root.Clone, map(Of keyType, valueType).node)
+            copy(result.root, root)
+            result.nodeCount = nodeCount
         End If
-        Return thisMap
+        Return result
     End Function
 End Class

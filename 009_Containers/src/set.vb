@@ -59,8 +59,7 @@ Public Class [set](Of keyType As IComparable)
         Public Overrides Function Clone() As Object
             ' Builds the copy from the key alone, so its _sign is recomputed with signing rather
             ' than taken from this node.
-            Dim thisNode As New node(_key)
-            Return thisNode
+            Return New node(_key)
         End Function
 
         Public Overrides Function copy(ByRef that As xtree(Of keyType).TreeNode) As Boolean
@@ -109,16 +108,16 @@ Public Class [set](Of keyType As IComparable)
     End Property
 
     Public Overrides Function Clone() As Object
-        Dim thisSet As [set](Of keyType) = Nothing
-        thisSet = New [set](Of keyType)
+        Dim result As [set](Of keyType) = Nothing
+        result = New [set](Of keyType)
         If root IsNot Nothing Then
             ' An empty set clones to an empty set. Otherwise the root is cloned first so copy has
             ' a set node to fill.
-            thisSet.root = DirectCast(root.Clone, [set](Of keyType).node)
-            copy(thisSet.root, root)
-            thisSet.nodeCount = nodeCount
+            result.root = DirectCast(root.Clone, [set](Of keyType).node)
+            copy(result.root, root)
+            result.nodeCount = nodeCount
         End If
-        Return thisSet
+        Return result
     End Function
 
 End Class
