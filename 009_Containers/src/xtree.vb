@@ -163,9 +163,8 @@ Public MustInherit Class xtree(Of keyType As IComparable)
             Return False
         End If
         'Parentship
-        Dim ret As Boolean
         Dim isLeftChild, isRightChild As Boolean
-        Dim cuckoo As TreeNode = Nothing
+        Dim child As TreeNode = Nothing
         If iterator.father Is Nothing = False Then
             If iterator.father.leftChild Is iterator Then
                 isLeftChild = True
@@ -176,35 +175,34 @@ Public MustInherit Class xtree(Of keyType As IComparable)
         'Children
         If iterator.leftChild Is Nothing And _
             iterator.rightChild Is Nothing Then
-            cuckoo = Nothing
+            child = Nothing
         ElseIf iterator.leftChild Is Nothing Then
-            cuckoo = iterator.rightChild
+            child = iterator.rightChild
         ElseIf iterator.rightChild Is Nothing Then
-            cuckoo = iterator.leftChild
+            child = iterator.leftChild
         Else
-            cuckoo = iterator.leftChild
-            While cuckoo.rightChild Is Nothing = False
-                cuckoo = cuckoo.rightChild
+            child = iterator.leftChild
+            While child.rightChild Is Nothing = False
+                child = child.rightChild
             End While
-            cuckoo.rightChild = iterator.rightChild
-            iterator.rightChild.father = cuckoo
-            cuckoo = iterator.leftChild
+            child.rightChild = iterator.rightChild
+            iterator.rightChild.father = child
+            child = iterator.leftChild
         End If
         'Root detect
         If isLeftChild Then
-            iterator.father.leftChild = cuckoo
+            iterator.father.leftChild = child
         ElseIf isRightChild Then
-            iterator.father.rightChild = cuckoo
+            iterator.father.rightChild = child
         Else
-            root = cuckoo
+            root = child
         End If
-        If cuckoo Is Nothing = False Then
-            cuckoo.father = iterator.father
+        If child Is Nothing = False Then
+            child.father = iterator.father
         End If
         iterator = Nothing
         nodeCount -= 1
-        ret = True
-        Return ret
+        Return True
     End Function
     'Couldn't be erased when the key is not existed
     Public Function [erase](ByRef key As keyType) As Boolean
