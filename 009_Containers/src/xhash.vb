@@ -65,12 +65,8 @@ Partial Public Class xhash(Of valueT As IComparable)
 #Region "Methods"
     Default Public Property data(ByVal k As valueT) As valueT
         Get
-            Dim ret, nullValue As valueT
-            nullValue = Nothing
-            ret = nullValue
             Dim index As Int32 = valueToIndex(k)
-            ret = _data(index)
-            Return ret
+            Return _data(index)
         End Get
         Set(ByVal value As valueT)
             Dim index As Int32 = valueToIndex(k)
