@@ -276,7 +276,7 @@ Public Class trie(Of keyT As IConvertible, valueT)
     ''' <remarks></remarks>
     Protected Friend Function find(ByRef k() As keyT, ByVal autoInsert As Boolean, _
                                     ByVal findfront As Boolean, Optional ByRef findfrontAction As DfindFrontAction = Nothing) As node
-        Dim ret_x As node = Nothing,
+        Dim lastValued As node = Nothing,
             iterator As node = Nothing,
             i, index As Integer
 
@@ -299,12 +299,12 @@ Public Class trie(Of keyT As IConvertible, valueT)
                 End If
             End If
 
-            ' ret_x tracks the deepest valued node so far. The action gets it ByRef, so a
+            ' lastValued tracks the deepest valued node so far. The action gets it ByRef, so a
             ' reassignment inside the action replaces the candidate result.
-            iterator = iterator.child(index) : If Not iterator Is Nothing AndAlso iterator.hasValue Then ret_x = iterator : If Not findfrontAction Is Nothing Then findfrontAction(ret_x)
+            iterator = iterator.child(index) : If Not iterator Is Nothing AndAlso iterator.hasValue Then lastValued = iterator : If Not findfrontAction Is Nothing Then findfrontAction(lastValued)
         Next
 
-        If findfront Then Return ret_x Else Return iterator
+        If findfront Then Return lastValued Else Return iterator
     End Function
 
     ''' <summary>
