@@ -37,7 +37,7 @@ Public Class netTransData
                 Case stopChar
                     buff.data(i) = escapeChar
                     i = i + 1
-                    buff.data(i) = 0
+                    buff.data(i) = stopChar
                     i = i + 1
                 Case escapeChar
                     buff.data(i) = escapeChar
@@ -65,12 +65,11 @@ Public Class netTransData
         Dim buff As New bytes
         ' Decoded output is never longer than the input, so the input length is always enough.
         buff.size = value.Length
-        Dim result As Byte, i As Integer
+        Dim i As Integer
         i = 0
         For start = start To [end] - 1
             If start >= value.Length Then Exit For
-            result = value(start)
-            Select Case result
+            Select Case value(start)
                 Case escapeChar
                     start = start + 1
                     If start >= [end] OrElse start >= value.Length Then Exit For
@@ -128,13 +127,11 @@ Public Class netTransData
     End Function
 
     Public Function take(ByVal index As Integer, ByRef value As Object) As Boolean
-        Dim result As bytes = take(index)
-        If result Is Nothing Then Return False
-        Dim buff As bytes = New bytes(result)
+        Dim buff As bytes = take(index)
+        If buff Is Nothing Then Return False
         ' The field is read back as UTF-8 text; a field with no data reads as "".
         If Not buff.data Is Nothing Then
-            Dim text As String = Encoding.UTF8.GetString(buff.data, 0, buff.size)
-            value = text
+            value = Encoding.UTF8.GetString(buff.data, 0, buff.size)
         Else
             value = ""
         End If
@@ -187,13 +184,11 @@ Public Class netTransData
 
     Public Function [import](ByRef buff() As Byte, ByVal start As Integer, ByVal size As Integer) As Boolean
         If buff Is Nothing OrElse start + size > buff.Length Then Return False
-        Dim greatBuff As bytes
         ' size becomes the end position. Each pass decodes one field and appends it after any
         ' fields already held, so import does not clear first.
         size = size + start
         While start < size
-            greatBuff = convertBytesBack(buff, start, size)
-            insert(greatBuff)
+            insert(convertBytesBack(buff, start, size))
         End While
         Return True
     End Function
@@ -249,7 +244,7 @@ Public Class netTransData
         For i = 0 To _field.size - 1
             buff = take(i)
             convertString(Encoding.UTF8.GetString(buff.data, 0, min(buff.size, range)), text)
-            retval += "." & "." & "." & "|" & "{" & buff.size.ToString & "}" & text
+            retval += "...|" & "{" & buff.size.ToString & "}" & text
         Next
         Return retval
     End Function
