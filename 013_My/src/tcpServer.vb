@@ -48,7 +48,7 @@ Public Class tcpServer
         Protected Friend _startTime As Long
 
         Public Function remoteAddress() As String
-            Return System.Net.IPAddress.Parse(remoteIPEndPoint.Address.ToString).ToString
+            Return remoteIPEndPoint.Address.ToString
         End Function
 
         Public Function remotePort() As Integer
@@ -79,13 +79,7 @@ Public Class tcpServer
         Public Function [return](ByRef data As netTransData) As Boolean
             ' Sends to this connection with the server's holdTime as the limit. True only when the
             ' send succeeded.
-            Dim retval As Boolean = True
-            If tcpTransBase.tcpTransBase.send(_client, data, _caller.holdTime) Then
-                retval = True
-            Else
-                retval = False
-            End If
-            Return retval
+            Return tcpTransBase.tcpTransBase.send(_client, data, _caller.holdTime)
         End Function
 
         Public Property client() As TcpClient
@@ -264,8 +258,8 @@ Public Class tcpServer
     ''' the stop signal, after livetime ms without a message, or once the connection is closed
     ''' (receive closes it on a bad length header), and then reset frees the slot.
     ''' </summary>
-    Protected Friend Sub createHandle(ByVal _tcpClient As Object)
-        Dim client As TcpClient = CType(_tcpClient, TcpClient)
+    Protected Friend Sub createHandle(ByVal acceptedClient As Object)
+        Dim client As TcpClient = CType(acceptedClient, TcpClient)
         Dim handle As talkHandle = Nothing
         Dim st As Long = ticksToMilliseconds(Now.Ticks)
         Dim firstconnect As Boolean = True

@@ -111,7 +111,7 @@ Public Function send() As Boolean
         sleep(defaultSleepTime)
     Loop
 
-    _localaddress = IPAddress.Parse(CType(_tcpClient.Client.LocalEndPoint, IPEndPoint).Address.ToString).ToString
+    _localaddress = CType(_tcpClient.Client.LocalEndPoint, IPEndPoint).Address.ToString
     Return _tcpClient.Client.Connected AndAlso tcpTransBase.send(_tcpClient, _data, _holdTime)
 End Function
 
@@ -119,9 +119,7 @@ End Function
 Public Function talk() As Boolean
     talk = True
 
-    Dim ret As Boolean
-    ret = send()
-    If ret Then
+    If send() Then
         _receive.clear()
         Do While ticksToMilliseconds(Now.Ticks) - _startTime < _holdTime And _tcpClient.Client.Available <= 0
             sleep(defaultSleepTime)
