@@ -50,20 +50,20 @@ Public Function send(ByRef tcpClient As TcpClient, ByRef data As netTransData, B
     send = True
     Dim dataBuffLen As Int32
     Dim startTime As Int64
-    Dim tn As NetworkStream = Nothing
+    Dim stream As NetworkStream = Nothing
     startTime = ticksToMilliseconds(Now.Ticks)
     Dim sentDataSizePrefixBuffer() As Byte = Nothing
     Dim sendDataBuffer() As Byte = Nothing
 
     If tcpClient Is Nothing Or data Is Nothing Then Return False
     If tcpClient.Client.Connected Then
-        tn = tcpClient.GetStream
-        tn.ReadTimeout = CInt(holdTime)
-        tn.WriteTimeout = CInt(holdTime)
+        stream = tcpClient.GetStream
+        stream.ReadTimeout = CInt(holdTime)
+        stream.WriteTimeout = CInt(holdTime)
         data.export(sendDataBuffer, dataBuffLen)
         sentDataSizePrefixBuffer = System.Text.Encoding.ASCII.GetBytes(fixLengthString(dataBuffLen.ToString, dataSizePrefixLength))
-        If writeStream(tn, sentDataSizePrefixBuffer, dataSizePrefixLength, startTime, holdTime) Then
-            If Not writeStream(tn, sendDataBuffer, dataBuffLen, startTime, holdTime) Then
+        If writeStream(stream, sentDataSizePrefixBuffer, dataSizePrefixLength, startTime, holdTime) Then
+            If Not writeStream(stream, sendDataBuffer, dataBuffLen, startTime, holdTime) Then
                 _errorHandle.raiseError(errorHandle.displayMode.silent, "failed to send data to " & Convert.ToString(tcpClient.Client.RemoteEndPoint), errorHandle.errorType.general, ControlChars.NullChar, False, 0)
                 Return False
             End If
@@ -119,32 +119,32 @@ Public Function receive(ByRef tcpClient As TcpClient, ByRef data As netTransData
     receive = True
     Dim dataBuffLen As Int32
     Dim startTime As Int64
-    Dim tn As NetworkStream = Nothing
+    Dim stream As NetworkStream = Nothing
     startTime = ticksToMilliseconds(Now.Ticks)
     Dim receiveDataBuffer() As Byte = Nothing
 
     If tcpClient Is Nothing Then
         Return False
     ElseIf tcpClient.Client.Connected Then
-        tn = tcpClient.GetStream
-        tn.ReadTimeout = CInt(holdTime)
-        tn.WriteTimeout = CInt(holdTime)
+        stream = tcpClient.GetStream
+        stream.ReadTimeout = CInt(holdTime)
+        stream.WriteTimeout = CInt(holdTime)
         If data Is Nothing Then
             data = New netTransData
         Else
             data.clear()
         End If
-        Do While Not tn.DataAvailable And ticksToMilliseconds(Now.Ticks) - startTime < holdTime
+        Do While Not stream.DataAvailable And ticksToMilliseconds(Now.Ticks) - startTime < holdTime
             sleep(defaultSleepTime)
         Loop
         If ticksToMilliseconds(Now.Ticks) - startTime < holdTime Then
-            If readStream(tn, receiveDataBuffer, dataSizePrefixLength, startTime, holdTime) Then
+            If readStream(stream, receiveDataBuffer, dataSizePrefixLength, startTime, holdTime) Then
                 If Not Int32.TryParse(System.Text.Encoding.ASCII.GetString(receiveDataBuffer, 0, dataSizePrefixLength), dataBuffLen) _
                     OrElse dataBuffLen < 0 Then
                     tcpClient.Close()
                     Return False
                 End If
-                If readStream(tn, receiveDataBuffer, dataBuffLen, startTime, holdTime) Then
+                If readStream(stream, receiveDataBuffer, dataBuffLen, startTime, holdTime) Then
                     data.import(receiveDataBuffer, 0, dataBuffLen)
                     Return True
                 Else
