@@ -26,13 +26,13 @@ Namespace netUtils
         ''' checkTimes.
         ''' </summary>
         Public Function checkHttpDeadlink(ByRef address As String, Optional ByVal useProxy As Boolean = False, Optional ByRef proxy As String = Nothing, Optional ByVal checkTimes As Integer = 5) As Boolean
-            Dim web As HttpWebResponse = Nothing
+            Dim response As HttpWebResponse = Nothing
             _errorHandle.raiseError("check dead link of url = " & address, errorHandle.errorType.information, ChrW(0), False, 0)
             Dim i As Integer
             For i = 0 To checkTimes - 1
-                If requestHttpWeb(address, web, useProxy, proxy) Then Exit For
+                If requestHttpWeb(address, response, useProxy, proxy) Then Exit For
             Next
-            If Not web Is Nothing Then web.Close()
+            If Not response Is Nothing Then response.Close()
             Return i = checkTimes
         End Function
 
@@ -41,32 +41,32 @@ Namespace netUtils
             ' failure, timeout) leaves response as it was passed in. The retry loops pass Nothing,
             ' so this reads as False instead of raising.
             On Error Resume Next
-            Dim web As HttpWebRequest = Nothing
+            Dim request As HttpWebRequest = Nothing
             checkHttpAddress(address, True)
             _errorHandle.raiseError("request webpage from url = " & address, errorHandle.errorType.information, ChrW(0), False, 0)
-            web = WebRequest.Create(address)
+            request = WebRequest.Create(address)
             ' The given proxy is used only when useProxy is set and proxy is not empty. Otherwise
             ' the system proxy applies.
             If useProxy And Not isemptystring(proxy) Then
-                web.Proxy = New WebProxy(proxy)
+                request.Proxy = New WebProxy(proxy)
             Else
-                web.Proxy = WebRequest.GetSystemWebProxy()
+                request.Proxy = WebRequest.GetSystemWebProxy()
             End If
-            web.KeepAlive = True
-            web.UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.2; WOW64; SV1; InfoPath.2; .NET CLR 2.0.50727; MS-RTC LM 8; .NET CLR 3.0.04506.30)"
-            response = CType(web.GetResponse, HttpWebResponse)
+            request.KeepAlive = True
+            request.UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.2; WOW64; SV1; InfoPath.2; .NET CLR 2.0.50727; MS-RTC LM 8; .NET CLR 3.0.04506.30)"
+            response = CType(request.GetResponse, HttpWebResponse)
             Return Not (response Is Nothing)
         End Function
 
         Public Function readHttpWeb(ByRef address As String, ByRef result As String, Optional ByRef encoding As System.Text.Encoding = Nothing, Optional ByVal useProxy As Boolean = False, Optional ByRef proxy As String = Nothing, Optional ByVal requestTimes As Integer = 5) As Boolean
             On Error Resume Next
-            Dim wb As HttpWebResponse = Nothing
+            Dim response As HttpWebResponse = Nothing
             Dim sr As System.IO.StreamReader = Nothing
             ' Emptied first so that a failed read leaves "".
             result = ""
             Dim i As Integer
             For i = 0 To requestTimes - 1
-                If requestHttpWeb(address, wb, useProxy, proxy) Then Exit For
+                If requestHttpWeb(address, response, useProxy, proxy) Then Exit For
             Next
             ' i below requestTimes after the loop means one attempt succeeded.
             If i < requestTimes Then
@@ -77,32 +77,32 @@ Namespace netUtils
                 ' With no encoding given, StreamReader defaults to UTF-8 and detects a byte order
                 ' mark.
                 If encoding Is Nothing Then
-                    sr = New System.IO.StreamReader(wb.GetResponseStream)
+                    sr = New System.IO.StreamReader(response.GetResponseStream)
                 Else
-                    sr = New System.IO.StreamReader(wb.GetResponseStream, encoding)
+                    sr = New System.IO.StreamReader(response.GetResponseStream, encoding)
                 End If
                 copy(result, sr.ReadToEnd)
                 closestream(sr)
-                wb.Close()
+                response.Close()
                 Return Err.Number = 0
             Else
                 _errorHandle.raiseError("no response from server, url = " & address, errorHandle.errorType.exception, ChrW(0), False, 0)
-                If Not wb Is Nothing Then wb.Close()
+                If Not response Is Nothing Then response.Close()
                 Return False
             End If
         End Function
 
         Public Function saveWebToMHT(ByRef address As String, ByRef outputFile As String) As Boolean
             On Error Resume Next
-            Dim e As New MessageClass
+            Dim message As New MessageClass
             checkHttpAddress(address, True)
             _errorHandle.raiseError("save webpage to mht from url = " & address, errorHandle.errorType.information, ChrW(0), False, 0)
-            e.Configuration = New CDO.Configuration
+            message.Configuration = New CDO.Configuration
             ' CDO fetches the page and its resources itself. The output file is overwritten if it
             ' exists.
-            e.CreateMHTMLBody(address, CdoMHTMLFlags.cdoSuppressAll, "", "")
-            e.GetStream().SaveToFile(outputFile, SaveOptionsEnum.adSaveCreateOverWrite)
-            Return Err.Number = 0 AndAlso Not (e.GetStream() Is Nothing)
+            message.CreateMHTMLBody(address, CdoMHTMLFlags.cdoSuppressAll, "", "")
+            message.GetStream().SaveToFile(outputFile, SaveOptionsEnum.adSaveCreateOverWrite)
+            Return Err.Number = 0 AndAlso Not (message.GetStream() Is Nothing)
         End Function
 
         Public Function urlencode(ByRef s As String, Optional ByRef e As System.Text.Encoding = Nothing) As String
