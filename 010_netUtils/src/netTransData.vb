@@ -29,15 +29,15 @@ Public Class netTransData
             Dim buff As New bytes
             buff.size = size * 2
             ' copy or convert and copy to buff
-            Dim q As Integer
+            Dim index As Integer
             Dim buffCnt As Integer = 0
-            For q = 0 To size - 1
-                If value.data(q) = stopChar Then
+            For index = 0 To size - 1
+                If value.data(index) = stopChar Then
                     buff.data(buffCnt) = escapeChar
                     buffCnt += 1
                     buff.data(buffCnt) = stopChar
                     buffCnt += 1
-                ElseIf value.data(q) = escapeChar Then
+                ElseIf value.data(index) = escapeChar Then
                     buff.data(buffCnt) = escapeChar
                     buffCnt += 1
                     buff.data(buffCnt) = escapeChar
@@ -45,7 +45,7 @@ Public Class netTransData
 
 
                 Else
-                    buff.data(buffCnt) = value.data(q)
+                    buff.data(buffCnt) = value.data(index)
                     buffCnt += 1
 
                 End If
@@ -148,7 +148,6 @@ Public Class netTransData
   
     Public Function take(ByVal index As Integer, ByRef value As Object) As Boolean
         Dim buff As bytes = take(index)
-        Dim str As String
         If buff Is Nothing Then
             Return False
         ElseIf buff.data Is Nothing Then
@@ -156,8 +155,7 @@ Public Class netTransData
             value = ""
             Return True
         Else
-            str = System.Text.Encoding.Unicode.GetString(buff.data, 0, buff.size)
-            value = str
+            value = System.Text.Encoding.Unicode.GetString(buff.data, 0, buff.size)
             Return True
         End If
 
@@ -289,7 +287,6 @@ Public Class netTransData
         Dim cnt As Integer
 
         Dim buff As bytes = Nothing
-        Dim str As String = Nothing
         Dim tstr As String = Nothing
         Dim singleLength As Integer
         ' calc the single length
@@ -303,12 +300,8 @@ Public Class netTransData
 
         For cnt = 0 To _field.size - 1
             buff = take(cnt)
-            str = Encoding.Unicode.GetString(buff.data, 0, min(buff.size, singleLength))
-            convertString(str, tstr)
-            display += "."
-            display += "."
-            display += "."
-            display += "|"
+            convertString(Encoding.Unicode.GetString(buff.data, 0, min(buff.size, singleLength)), tstr)
+            display += "...|"
 
             display += "{" + buff.size.ToString() + "}" + tstr
         Next
