@@ -103,24 +103,13 @@ Public Class tcpServer
         Friend _startTime As Long
 
         Friend Function __receive() As Boolean
-            __receive = True
-            If tcpTransBase.tcpTransBase.receive(_client, receiveData, caller.holdTime) Then
-                __receive = True
-            Else
-                __receive = False
-            End If
+            Return tcpTransBase.tcpTransBase.receive(_client, receiveData, caller.holdTime)
         End Function
 
         Public Function [return](ByRef data As netTransData) As Boolean
 
-            [return] = True
-
             ' send data
-            If send(_client, data, caller.holdTime) Then
-                [return] = True
-            Else
-                [return] = False
-            End If
+            Return send(_client, data, caller.holdTime)
 
         End Function
 
