@@ -6,8 +6,8 @@ Public Module japanese
     ''' </summary>
     Friend _sbckatalong As Char = base.hextochar("0x30fc")  '「ー」
     Friend _dbckatalong As Char = base.hextochar("0xff70")  '「ｰ」
-    Friend _sbckatadakuon As Char = base.hextochar("0x30c3")  '「ッ」
-    Friend _dbckatadakuon As Char = base.hextochar("0xff6f")    '「ｯ」
+    Friend _sbckatasokuon As Char = base.hextochar("0x30c3")  '「ッ」
+    Friend _dbckatasokuon As Char = base.hextochar("0xff6f")    '「ｯ」
 
     Public Function sbckatalong() As Char
         Return _sbckatalong
@@ -17,12 +17,12 @@ Public Module japanese
         Return _dbckatalong
     End Function
 
-    Public Function sbckatadakuon() As Char
-        Return _sbckatadakuon
+    Public Function sbckatasokuon() As Char
+        Return _sbckatasokuon
     End Function
 
-    Public Function dbckatadakuon() As Char
-        Return _dbckatadakuon
+    Public Function dbckatasokuon() As Char
+        Return _dbckatasokuon
     End Function
 
     Public Function iskatalong(ByVal c As Char) As Boolean
@@ -32,16 +32,16 @@ Public Module japanese
         Return False
     End Function
 
-    Public Function iskatadakuon(ByVal c As Char) As Boolean
-        If strsame(CStr(c), CStr(_sbckatadakuon), True) OrElse strsame(CStr(c), CStr(_dbckatadakuon), True) Then
+    Public Function iskatasokuon(ByVal c As Char) As Boolean
+        If strsame(CStr(c), CStr(_sbckatasokuon), True) OrElse strsame(CStr(c), CStr(_dbckatasokuon), True) Then
             Return True
         End If
         Return False
     End Function
 
     Public Function iskataassimilatesound(ByVal c As Char) As Boolean
-        ' Same test as iskatadakuon. Only the small tsu counts here.
-        Return isKatadakuon(c)
+        ' Same test as iskatasokuon. Only the small tsu counts here.
+        Return iskatasokuon(c)
     End Function
 
     Public Function issbckatahead(ByVal c As Char) As Boolean

@@ -40,7 +40,7 @@ Partial Public Module ___kanakana2pron___
         i = 0
         Do While i < k.Length
             kk = If(i + 1 < k.Length, k(i) & k(i + 1), "")
-            If iskatadakuon(k(i)) AndAlso i + 1 < k.Length AndAlso kana2onlypron(k(i + 1)) IsNot Nothing Then
+            If iskatasokuon(k(i)) AndAlso i + 1 < k.Length AndAlso kana2onlypron(k(i + 1)) IsNot Nothing Then
                 kk = If(i + 2 < k.Length, k(i + 1) & k(i + 2), "")
                 res.Append(If(kanakana2pron(kk) IsNot Nothing, kanakana2firstpron(kk), kana2firstpron(k(i + 1))))
             ElseIf kanakana2pron(kk) IsNot Nothing Then
