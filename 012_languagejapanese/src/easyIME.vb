@@ -10,10 +10,7 @@ Public Class easyIME
     End Function
 
     Public Function any2pron(ByRef s As String, Optional ByVal shortenlevel As Integer = 2) As String
-        Dim ss As String = Nothing
         ' kana2pron receives text that has already been through any2kana.
-        ss = any2kana(s)
-        ss = kana2pron(ss, shortenlevel)
-        Return ss
+        Return kana2pron(any2kana(s), shortenlevel)
     End Function
 End Class

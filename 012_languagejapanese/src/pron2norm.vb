@@ -12,9 +12,8 @@ Public Module ___pron2norm___
         ' The engine is created on the first call and reused afterwards.
         If ife Is Nothing Then
             ife = New IFEClass()
-            Dim r As Boolean = ife.Initialize()
             ' The result stays Nothing if initialization fails, and the next call tries again.
-            If r Then
+            If ife.Initialize() Then
                 res = ife.pronToNormal(str)
             Else
                 ife = Nothing
