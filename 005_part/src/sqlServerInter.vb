@@ -229,37 +229,37 @@ Implements dataInter
 
         On Error Resume Next
 
-        Dim dataSource As String = Nothing
+        Dim setting As String = Nothing
 
         connect = True
 
         If config Is Nothing Then
             connect = False
         Else
-            If config.getparameter(Of String)("dataServer", "connectionString", dataSource) = True Then
-                _conn.ConnectionString = dataSource
+            If config.getparameter(Of String)("dataServer", "connectionString", setting) = True Then
+                _conn.ConnectionString = setting
             Else
                 Dim builder As New SqlConnectionStringBuilder
-                dataSource = config.parameter("dataServer", "dataSource", ".\SQLEXPRESS")
-                builder.DataSource = dataSource
+                setting = config.parameter("dataServer", "dataSource", ".\SQLEXPRESS")
+                builder.DataSource = setting
                 ' If a data file is named, it is attached. If not, initialCatalog selects the
                 ' database.
-                If config.getparameter("dataServer", "dataFileName", dataSource, ".\editorialDB") = True Then
-                    builder.AttachDBFilename = dataSource
+                If config.getparameter("dataServer", "dataFileName", setting, ".\editorialDB") = True Then
+                    builder.AttachDBFilename = setting
                 Else
-                    dataSource = config.parameter("dataServer", "initialCatalog", "editorialDB")
-                    builder.InitialCatalog = dataSource
+                    setting = config.parameter("dataServer", "initialCatalog", "editorialDB")
+                    builder.InitialCatalog = setting
                 End If
                 ' A password is read only when a user name is configured.
-                If config.getparameter(Of String)("dataServer", "userName", dataSource) = True Then
-                    builder.UserID = dataSource
-                    dataSource = config.parameter("dataServer", "password", "")
-                    builder.Password = dataSource
+                If config.getparameter(Of String)("dataServer", "userName", setting) = True Then
+                    builder.UserID = setting
+                    setting = config.parameter("dataServer", "password", "")
+                    builder.Password = setting
                 End If
-                dataSource = config.parameter("dataServer", "userInstance", "true")
+                setting = config.parameter("dataServer", "userInstance", "true")
                 ' Only the exact text "true" turns on a user instance. Any other value turns it
                 ' off.
-                If dataSource = "true" Then
+                If setting = "true" Then
                     builder.UserInstance = True
                 Else
                     builder.UserInstance = False
