@@ -76,9 +76,7 @@ Public Class protocol
     ''' packs as "cmd ".
     ''' </summary>
     Protected Friend Shared Function packline(ByRef s1 As String, ByRef s2 As String) As String
-        Dim c1 = (Not s1 Is Nothing)
-        Dim msg As String = "s1 is nothing"
-        assert(c1, msg)
+        assert(Not s1 Is Nothing, "s1 is nothing")
         Return s1 & " " & s2
     End Function
 
@@ -105,9 +103,7 @@ Public Class protocol
         ' Each frame is a size line, the command line, then one line per property. The size counts
         ' the command line and the properties but not itself, so two properties give "size 3" and
         ' four lines in all.
-        Dim check As Boolean = (Not cmd Is Nothing)
-        Dim msg As String = "cmd is nothing"
-        assert(check, msg)
+        assert(Not cmd Is Nothing, "cmd is nothing")
 
         ' An existing transdata is appended to, not replaced, so several frames can be packed one
         ' after another into one reply.
@@ -115,26 +111,21 @@ Public Class protocol
         If props Is Nothing Then
             Dim ok As Boolean
             ok = transdata.insert(packline(size, "1"))
-            msg = "transdata.insert() returns fail."
-            assert(ok, msg)
+            assert(ok, "transdata.insert() returns fail.")
 
             ok = transdata.insert(packline(cmd, Nothing))
-            msg = "transdata.insert() returns fail."
-            assert(ok, msg)
+            assert(ok, "transdata.insert() returns fail.")
         Else
             Dim ok As Boolean
             ok = transdata.insert(packline(size, Convert.ToString(props.size() + 1)))
-            msg = "transdata.insert() returns fail."
-            assert(ok, msg)
+            assert(ok, "transdata.insert() returns fail.")
 
             ok = transdata.insert(packline(cmd, Nothing))
-            msg = "transdata.insert() returns fail."
-            assert(ok, msg)
+            assert(ok, "transdata.insert() returns fail.")
 
             For i As Integer = 0 To props.size() - 1
                 ok = transdata.insert(packline(props.data(i).first, props.data(i).second))
-                msg = "transdata.insert() returns fail."
-                assert(ok, msg)
+                assert(ok, "transdata.insert() returns fail.")
             Next
         End If
 
@@ -152,10 +143,8 @@ Public Class protocol
         Else
             Dim inputline As String = Nothing
             inputline = rawdata.take(Of String)(index)
-            Dim msg As String
             Dim ok As Boolean = depackline(inputline, s1, s2)
-            msg = "server sends data with different protocol."
-            assert(ok, msg)
+            assert(ok, "server sends data with different protocol.")
 
             index = index + 1
             Return (True)
@@ -178,21 +167,17 @@ Public Class protocol
         If getnextline(transdata, s1, s2, index) Then
             Dim size As Integer
             Dim ok As Boolean = strsame(s1, protocol.size, False)
-            Dim msg As String
 
-            msg = "server sends data with different protocol."
-            assert(ok, msg)
+            assert(ok, "server sends data with different protocol.")
 
             ' A Nothing value converts to 0 and fails the check below; text that is not a number
             ' throws.
             size = Convert.ToInt32(s2)
-            msg = "server sends empty data series."
-            assert((size > 0), msg)
+            assert((size > 0), "server sends empty data series.")
 
             ' The value part of the command line is read into s2 and then discarded.
             ok = getnextline(transdata, cmd, s2, index)
-            msg = "no command received."
-            assert(ok, msg)
+            assert(ok, "no command received.")
 
             ' Props passed in by the caller are reused and emptied, so the result holds only this
             ' frame's properties.
@@ -206,8 +191,7 @@ Public Class protocol
             While (size > 1)
                 size = size - 1
                 ok = getnextline(transdata, s1, s2, index)
-                msg = "not enough properties as expected."
-                assert(ok, msg)
+                assert(ok, "not enough properties as expected.")
 
                 props.push_back(pair.make_pair(Of String, String)(s1, s2))
             End While
@@ -259,8 +243,6 @@ Public Class protocol
         Dim outCmd As String = Nothing
         Dim props As vector(Of pair(Of String, String)) = Nothing
 
-        Dim remoteAddressString As String = Nothing
-
         ' Built once per call and passed to every dealfunc call as the key for this peer.
         Dim remoteAddressKey As New protocol.IPAddress( _
                                             handle.remoteAddress(), _
@@ -277,15 +259,13 @@ Public Class protocol
             ' dealfunc gets cmd and props by reference, and whatever it leaves in them becomes the
             ' reply. outCmd holds the command as received, so the warning still names it.
             If Not dealfunc.Invoke(cmd, props, remoteAddressKey, firstConnect) Then
-                remoteAddressString = "cannot handle cmd from server, cmd = " & outCmd
-                _errorHandle.raiseError(remoteAddressString, errorHandle.errorType.warning, ChrW(0), False, 0)
+                _errorHandle.raiseError("cannot handle cmd from server, cmd = " & outCmd, errorHandle.errorType.warning, ChrW(0), False, 0)
             End If
 
             ' A reply frame is packed even when dealfunc returned False, so there is one reply
             ' frame per received frame, in the same order.
             If Not pack(output, cmd, props) Then
-                remoteAddressString = "pack() returns fail."
-                assert(False, remoteAddressString)
+                assert(False, "pack() returns fail.")
             End If
         End While
 
@@ -293,12 +273,10 @@ Public Class protocol
         ' and only a warning is raised.
         If Not output Is Nothing Then
             If Not handle.[return](output) Then
-                remoteAddressString = "cannot reply data to server, data = " & output.display()
-                _errorHandle.raiseError(remoteAddressString, errorHandle.errorType.critical, ChrW(0), False, 0)
+                _errorHandle.raiseError("cannot reply data to server, data = " & output.display(), errorHandle.errorType.critical, ChrW(0), False, 0)
             End If
         Else
-            remoteAddressString = "no data to send ..."
-            _errorHandle.raiseError(remoteAddressString, errorHandle.errorType.warning, ChrW(0), False, 0)
+            _errorHandle.raiseError("no data to send ...", errorHandle.errorType.warning, ChrW(0), False, 0)
         End If
     End Sub
 
