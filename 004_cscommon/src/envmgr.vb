@@ -48,7 +48,7 @@ Public Class defenvvalue
     ''' <summary>
     ''' Same value as port.server, so a client on defaults reaches a server on defaults.
     ''' </summary>
-    Public Const serverPort As Integer = 32142
+    Public Const serverPort As Integer = port.server
     Public Const inputBuffLen As Integer = 1024
     Public Const outputBuffLen As Integer = 65536
     Public Const forecolor As Integer = &HFFC0C0C0
