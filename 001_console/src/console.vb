@@ -87,25 +87,25 @@ Public Class outmgr(Of c As Windows.Forms.Control)
             Dim color As Integer = System.Drawing.Color.GhostWhite.ToArgb
             Dim tempcolor As System.Drawing.Color
             Dim tempfont As System.Drawing.Font
-            color = System.Convert.ToInt32(Me.env.getenv("forecolor"))
+            color = System.Convert.ToInt32(Me.env.getenv(defenvname.forecolor))
             tempcolor = System.Drawing.Color.FromArgb(color)
             If Me.out.ForeColor <> tempcolor Then Me.out.ForeColor = tempcolor
 
-            color = System.Convert.ToInt32(Me.env.getenv("backcolor"))
+            color = System.Convert.ToInt32(Me.env.getenv(defenvname.backcolor))
             tempcolor = System.Drawing.Color.FromArgb(color)
             If Me.out.BackColor <> tempcolor Then Me.out.BackColor = tempcolor
 
             'Clip
-            color = System.Convert.ToInt32(Me.env.getenv("output_buff_length"))
+            color = System.Convert.ToInt32(Me.env.getenv(defenvname.outputBuffLen))
             If Me.out.Text.Length > color Then
                 Me.out.Text = Me.out.Text.Substring(Me.out.Text.Length - color)
             End If
 
 
             tempfont = Nothing
-            Dim font_family As String = Me.env.getenv("font_family")
+            Dim font_family As String = Me.env.getenv(defenvname.fontfamily)
             Dim font_size As Single = 9
-            font_size = System.Convert.ToSingle(Me.env.getenv("font_size"))
+            font_size = System.Convert.ToSingle(Me.env.getenv(defenvname.fontsize))
 
             tempfont = New System.Drawing.Font(font_family, font_size)
             If Me.out.Font.Equals(tempfont) = False Then Me.out.Font = tempfont Else tempfont.Dispose()
