@@ -102,7 +102,6 @@ Public Class outmgr(Of c As Windows.Forms.Control)
             End If
 
 
-            tempfont = Nothing
             Dim font_family As String = Me.env.getenv(defenvname.fontfamily)
             Dim font_size As Single = 9
             font_size = System.Convert.ToSingle(Me.env.getenv(defenvname.fontsize))
@@ -115,12 +114,12 @@ Public Class outmgr(Of c As Windows.Forms.Control)
 
     Protected Friend Sub _timer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles [_timer].Elapsed
         base.assert((Me.out IsNot Nothing), "no output control, but passed check in start()?")
-        Dim x As Char()
+        Dim chars As Char()
 
-        x = Nothing
+        chars = Nothing
         If Not Me._buff.empty() Then
-            Me._buff.pop_front(x, 0, -1, False)
-            Me.out.Invoke(Me.invokeMethod, New Object() {New String(x)})
+            Me._buff.pop_front(chars, 0, -1, False)
+            Me.out.Invoke(Me.invokeMethod, New Object() {New String(chars)})
         End If
 
     End Sub
@@ -144,7 +143,6 @@ Friend Class cserver
         Return True
     End Function
     Public Sub start()
-        Me.server = New tcpServer
         Me.server = New tcpServer
         Me.server.port = Me._owner.port()
         Dim serverThread As New System.Threading.Thread(AddressOf Me.serverAngel)
@@ -232,7 +230,6 @@ Friend Class cserver
 
             Dim it As std.map(Of String, String).node
 
-            it = Nothing
             it = Me._owner.env.envs.begin()
 
             While it IsNot Nothing
