@@ -1,6 +1,6 @@
 Public Module defaultValue
-    Public Const maxInt32 As Integer = 2147483647
-    Public Const minInt32 As Integer = -2147483648
+    Public Const maxInt32 As Integer = Int32.MaxValue
+    Public Const minInt32 As Integer = Int32.MinValue
     Public Const emptyString As String = ""
     Public Const blank As String = " "
     Public Const pow2_8 As Integer = 256
