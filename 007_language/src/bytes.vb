@@ -32,7 +32,6 @@ Partial Public Class bytes
     ''' Overridden so that Clone returns a bytes instance instead of a plain memblock.
     ''' </summary>
     Protected Friend Overrides Function CloneImpl() As Object
-        Dim temp As bytes = Nothing : temp = Me
-        Return (New bytes(temp))
+        Return New bytes(Me)
     End Function
 End Class

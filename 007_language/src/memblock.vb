@@ -144,8 +144,7 @@ Public Class memblock(Of valueT As IComparable)
     ''' Derived classes override this so that Clone returns their own type.
     ''' </summary>
     Protected Friend Overridable Function CloneImpl() As Object
-        Dim temp As memblock(Of valueT) = Nothing : temp = Me
-        Return (New memblock(Of valueT)(temp))
+        Return New memblock(Of valueT)(Me)
     End Function
 
     Public Function Clone() As Object Implements ICloneable.Clone

@@ -16,8 +16,7 @@ Namespace newline
         ''' </summary>
         Public Function unicode() As bytes
             If _unicode Is Nothing Then
-                Dim buff() As Byte = System.Text.Encoding.Unicode.GetBytes(incode())
-                _unicode = New bytes(buff)
+                _unicode = New bytes(System.Text.Encoding.Unicode.GetBytes(incode()))
             End If
             Return _unicode
         End Function
