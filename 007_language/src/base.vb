@@ -633,7 +633,7 @@ Partial Public Module base
     Public Function kickLeftBlank(ByRef str As String) As Boolean
         ' This set matches the one in isspace and kickRightBlank, including the ideographic space
         ' U+3000. The three should stay the same.
-        Return kickLeft(str, " " & vbTab & vbLf & vbVerticalTab & vbFormFeed & vbCr & ChrW(&H3000))
+        Return kickLeft(str, defaultValue.spaceChars)
     End Function
 
     ''' <summary>
@@ -644,7 +644,7 @@ Partial Public Module base
     ''' <remarks></remarks>
     <System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Naming", "CA1704")> _
     Public Function kickRightBlank(ByRef str As String) As Boolean
-        Return kickRight(str, " " & vbTab & vbLf & vbVerticalTab & vbFormFeed & vbCr & ChrW(&H3000))
+        Return kickRight(str, defaultValue.spaceChars)
     End Function
 
 
@@ -1058,7 +1058,7 @@ Partial Public Module base
     ''' <returns>是空白返回真</returns>
     ''' <remarks></remarks>
     Public Function isspace(ByVal c As Char) As Boolean
-        Return (" " & vbTab & vbLf & vbVerticalTab & vbFormFeed & vbCr & ChrW(&H3000)).IndexOf(c) <> -1
+        Return defaultValue.spaceChars.IndexOf(c) <> -1
     End Function
 
     ''' <summary>
@@ -1092,7 +1092,7 @@ Partial Public Module base
     Public Function isleftbracket(ByVal c As Char) As Boolean
         ' Each bracket is at the same position as its partner in isrightbracket, full-width first
         ' and then ASCII.
-        Return "（｛［《＜〔〈【({[<".IndexOf(c) <> -1
+        Return defaultValue.leftBrackets.IndexOf(c) <> -1
     End Function
 
     ''' <summary>
@@ -1102,7 +1102,7 @@ Partial Public Module base
     ''' <returns>是返回真</returns>
     ''' <remarks></remarks>
     Public Function isrightbracket(ByVal c As Char) As Boolean
-        Return "）｝］》＞〕〉】)}]>".IndexOf(c) <> -1
+        Return defaultValue.rightBrackets.IndexOf(c) <> -1
     End Function
 
     ''' <summary>
@@ -1125,7 +1125,7 @@ Partial Public Module base
     Public Function isdigit(ByVal c As Char) As Boolean
         ' This covers only ASCII and full-width digits. Signs and decimal points are not digits
         ' here.
-        Return "0123456789０１２３４５６７８９".IndexOf(c) <> -1
+        Return defaultValue.digits.IndexOf(c) <> -1
     End Function
 
     ''' <summary>
@@ -1693,8 +1693,8 @@ Partial Public Module base
 
                 Select Case s.Chars(i + 1)
                     Case "t"c : c = ControlChars.Tab
-                    Case "r"c : c = Chr(13)  'chr(13) = vbcr/cr
-                    Case "n"c : c = Chr(10) 'chr(10) = vblf/lf
+                    Case "r"c : c = ControlChars.Cr
+                    Case "n"c : c = ControlChars.Lf
                     Case "\"c : c = "\"c
                     Case Else : flag = False
                 End Select
