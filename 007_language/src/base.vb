@@ -477,7 +477,7 @@ Partial Public Module base
     Public Function millisecondsToTicks(ByVal ms As Integer) As Long
         ' The value is widened to Long before the multiply, so even Integer.MaxValue milliseconds
         ' fits.
-        Dim ticks As Long = CLng(ms)
+        Dim ticks As Long = ms
         ticks *= 10000L
         Return ticks
     End Function
@@ -566,24 +566,24 @@ Partial Public Module base
     ''' <remarks></remarks>
     <System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Naming", "CA1704")> _
     Public Function kickLeft(ByRef str As String, ByRef kickChars As String) As Boolean
-        Dim i, lle As Integer
+        Dim i, strLength As Integer
 
         If isemptystring(str) Then
             Return False
         End If
 
-        lle = strlen(str)
+        strLength = strlen(str)
 
-        For i = 0 To lle - 1
+        For i = 0 To strLength - 1
             ' After Exit For, i is the first character to keep. If every character is kicked, i
-            ' ends at lle and the result is "". kickChars must not be Nothing.
+            ' ends at strLength and the result is "". kickChars must not be Nothing.
             If kickChars.IndexOf(str.Chars(i)) = -1 Then
                 Exit For
             End If
         Next i
 
         If i > 0 Then
-            str = strright(str, lle - i)
+            str = strright(str, strLength - i)
         End If
 
         Return True
@@ -601,22 +601,22 @@ Partial Public Module base
     ''' <remarks></remarks>
     <System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Naming", "CA1704")> _
     Public Function kickRight(ByRef str As String, ByRef kickChars As String) As Boolean
-        Dim i, lle As Integer
+        Dim i, strLength As Integer
 
         If isemptystring(str) Then
             Return False
         End If
 
-        lle = strlen(str)
+        strLength = strlen(str)
 
-        For i = lle - 1 To 0 Step -1
+        For i = strLength - 1 To 0 Step -1
             ' If every character is kicked, i ends at -1 and strleft returns "".
             If kickChars.IndexOf(str.Chars(i)) = -1 Then
                 Exit For
             End If
         Next i
 
-        If i + 1 < lle Then
+        If i + 1 < strLength Then
             str = strleft(str, i + 1)
         End If
 
@@ -1213,15 +1213,15 @@ Partial Public Module base
     ''' <returns>算子的数量=重复次数的字符串</returns>
     ''' <remarks></remarks>
     Public Function strrept(ByRef str As String, ByVal repeat As Integer) As String
-        Dim i As String = ""
+        Dim r As String = ""
 
         While repeat > 0
             ' A zero or negative repeat gives "".
-            i &= str
+            r &= str
             repeat -= 1
         End While
 
-        Return i
+        Return r
     End Function
 
 #End Region
@@ -1404,7 +1404,7 @@ Partial Public Module base
         ' marker to the right marker that brings the depth back to 0. left and right must be
         ' non-empty: IndexOf with an empty marker returns offset itself, so offset would never
         ' move.
-        Dim offset, found_left, found_right, count, suitable As Integer
+        Dim offset, found_left, found_right, count, contentLength As Integer
         Dim len_left, len_right As Integer
         Dim s As String = Nothing
 
@@ -1412,12 +1412,12 @@ Partial Public Module base
         found_left = 0
         found_right = 0
         count = 0
-        suitable = base.strlen(content)
+        contentLength = base.strlen(content)
 
         len_left = base.strlen(left)
         len_right = base.strlen(right)
 
-        While (offset < suitable)
+        While (offset < contentLength)
             found_left = content.IndexOf(left, offset)
             found_right = content.IndexOf(right, offset)
 
@@ -1442,8 +1442,8 @@ Partial Public Module base
 
         ' The tail is appended only when every opened level was closed. With an unclosed left
         ' marker everything after it is dropped: "a(b" gives "a".
-        If offset < suitable And count = 0 Then
-            s &= base.strmid(content, offset, suitable - offset)
+        If offset < contentLength And count = 0 Then
+            s &= base.strmid(content, offset, contentLength - offset)
         End If
 
         ' The result is also written back through the ByRef content. A Nothing or empty content
@@ -1607,11 +1607,10 @@ Partial Public Module base
             c2 = s2.ToCharArray
             Return levenshtein(c1, c2)
         End If
-        ' Both strings are lowercased with the current culture. The order s1, s2 is kept even
-        ' though the local names are swapped. Neither string may be Nothing.
-        c2 = s1.ToLower.ToCharArray
-        c1 = s2.ToLower.ToCharArray
-        Return levenshtein(c2, c1)
+        ' Both strings are lowercased with the current culture. Neither string may be Nothing.
+        c1 = s1.ToLower.ToCharArray
+        c2 = s2.ToLower.ToCharArray
+        Return levenshtein(c1, c2)
     End Function
 
     ''' <summary>
@@ -1637,20 +1636,20 @@ Partial Public Module base
     ''' <returns>特殊字符的出现次数</returns>
     ''' <remarks></remarks>
     Public Function strchrcount(ByRef s As String, ByVal c As Char) As Integer
-        Dim a, b As Integer
+        Dim count, pos As Integer
 
-        a = -1
-        b = -1
+        count = -1
+        pos = -1
 
         Do
-            a += 1
-            ' a starts at -1 and is also raised on the final, failed search, so it ends equal to
+            count += 1
+            ' count starts at -1 and is also raised on the final, failed search, so it ends equal to
             ' the number of hits. For example, "a,b,c" with "," finds 1 and 3, then -1, which
             ' gives 2. s must not be Nothing.
-            b = s.IndexOf(c, b + 1)
-        Loop Until b = -1
+            pos = s.IndexOf(c, pos + 1)
+        Loop Until pos = -1
 
-        Return a
+        Return count
     End Function
 
     ''' <summary>
@@ -1837,7 +1836,7 @@ Partial Public Module base
     Public Function memorySizeDisplay(ByVal input As Long, Optional ByRef originalSizeSeperator As String = "{}") As String
         Dim index As Integer = 0
         Dim rsize As Double = input
-        Dim sized As Integer
+        Dim dotIndex As Integer
         Static szs() As String = {"B", "KB", "MB", "GB", "TB"}
 
         ' The loop divides only while the value is strictly above 1024, so 1024 stays "1024B". It
@@ -1852,9 +1851,9 @@ Partial Public Module base
         ' The text is cut to the point plus two digits, which truncates rather than rounds. For
         ' example, 1500000 becomes 1.430511474609375 and then "1.43MB". Only "."c is searched, so
         ' the cut depends on the current culture writing "." as the decimal separator.
-        sized = memorySizeDisplay.IndexOf("."c)
-        If sized <> -1 Then
-            memorySizeDisplay = strleft(memorySizeDisplay, sized + 3)
+        dotIndex = memorySizeDisplay.IndexOf("."c)
+        If dotIndex <> -1 Then
+            memorySizeDisplay = strleft(memorySizeDisplay, dotIndex + 3)
         End If
         memorySizeDisplay &= szs(index)
 
