@@ -105,11 +105,8 @@ Public Class bytes
 #End Region
 
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        Dim t As bytes
-        t = Nothing
         ' copy allocates a new array, so the clone does not share storage with Me.
-        t = New bytes(Me)
-        Return t
+        Return New bytes(Me)
     End Function
 
     Public Overloads Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
