@@ -268,7 +268,7 @@ Public Module common
         Dim i As Int32
 
         For i = 0 To strlen(str) - 1
-            r = CType(str(i), String) & r
+            r = str(i) & r
         Next
 
         Return r
@@ -301,17 +301,17 @@ Public Module common
     Public Function suitInFileName(ByVal c As Char) As Boolean
         ' Only printable ASCII from space to tilde is kept, minus the nine characters Windows
         ' forbids in file names.
-        Return Not ((CType(c, String) = "/") Or _
-               (CType(c, String) = "\") Or _
-               (CType(c, String) = ":") Or _
-               (CType(c, String) = "*") Or _
-               (CType(c, String) = "?") Or _
-               (CType(c, String) = "|") Or _
-               (CType(c, String) = """") Or _
-               (CType(c, String) = "<") Or _
-               (CType(c, String) = ">") Or _
-               (CType(c, String) < " ") Or _
-               (CType(c, String) > "~"))
+        Return Not ((c = "/") Or _
+               (c = "\") Or _
+               (c = ":") Or _
+               (c = "*") Or _
+               (c = "?") Or _
+               (c = "|") Or _
+               (c = """") Or _
+               (c = "<") Or _
+               (c = ">") Or _
+               (c < " ") Or _
+               (c > "~"))
     End Function
 
     Public Sub fixFileName(ByRef str As String)
@@ -353,7 +353,7 @@ Public Module common
 
         dst = defaultValue.emptyString
 
-        Dim i As Int32 = Nothing
+        Dim i As Int32
         For i = 0 To src.Length - 1
             Select Case src(i)
                 Case vbTab
@@ -389,7 +389,7 @@ Public Module common
 
         dst = defaultValue.emptyString
 
-        Dim i As Int32 = Nothing
+        Dim i As Int32
         For i = 0 To src.Length - 1
             ' Reverses convertString. A backslash followed by any other character drops both
             ' characters; a lone backslash at the end is kept as it is.
@@ -894,7 +894,7 @@ Public Module common
 
     Public Function containNothing(ByRef ins() As Object, ByVal start As Int32, ByVal [end] As Int32) As Boolean
         ' return TRUE if it contain nothing , FALSE otherwise
-        Dim i As Int32 = Nothing
+        Dim i As Int32
 
         For i = start To [end] - 1
             If (ins(i) Is Nothing) Then
@@ -908,7 +908,7 @@ Public Module common
 
     Public Function containEndOfStream(ByRef readers() As System.IO.StreamReader, ByVal start As Int32, ByVal [end] As Int32) As Boolean
         '求<start, end)这个区间内是否存在“已经读取到流的末尾”现象，包含返回true，否则返回false.
-        Dim i As Int32 = Nothing
+        Dim i As Int32
 
         ' Every reader in the range must be non-Nothing.
         For i = start To [end] - 1
@@ -986,7 +986,7 @@ Public Module common
         ' v must contain a zero byte, which ends the string. Chr maps bytes above 127 through the
         ' system ANSI code page. A leading zero byte returns Nothing.
         While (v(i) <> 0)
-            ret &= Chr(CType(v(i), Int32))
+            ret &= Chr(v(i))
             i += 1
         End While
 
@@ -1058,17 +1058,15 @@ Public Module common
             c2 = s2.ToCharArray
             Return levenshtein(c1, c2)
         Else
-            c2 = s1.ToLower.ToCharArray
-            ' Level names are swapped here, but edit distance is symmetric, so the result is the
-            ' same.
-            c1 = s2.ToLower.ToCharArray
-            Return levenshtein(c2, c1)
+            c1 = s1.ToLower.ToCharArray
+            c2 = s2.ToLower.ToCharArray
+            Return levenshtein(c1, c2)
         End If
     End Function
 
     Public Function lendist(ByRef s1 As String, ByRef s2 As String) As Int32
         ' Absolute length difference, e.g. "abc" and "a" give 2.
-        Return abs(CType(strlen(s1) - strlen(s2), Decimal))
+        Return abs(strlen(s1) - strlen(s2))
     End Function
 
     Public Function strchrcount(ByRef s As String, ByVal c As Char) As Int32
@@ -1104,19 +1102,19 @@ Public Module common
         ' "a\\b" => "a\b", "a\\" => "a\"
 
         Dim i As Int32 = 0
-        Dim lineseparator As Char = Nothing
+        Dim c As Char = Nothing
         While (i < strlen(s) - 1)
             If (s(i) = "\") Then
                 Dim addsign As Boolean = True
                 Select Case (s(i + 1))
                     Case "t"
-                        lineseparator = vbTab
+                        c = vbTab
                     Case "r"
-                        lineseparator = vbCr
+                        c = vbCr
                     Case "n"
-                        lineseparator = vbLf
+                        c = vbLf
                     Case "\"
-                        lineseparator = "\"
+                        c = "\"
                     Case Else
                         addsign = False
                 End Select
@@ -1126,7 +1124,7 @@ Public Module common
                     ' backslash followed by "n", not a line feed. The loop stops one short of the
                     ' end, so a trailing lone backslash stays. "\0" is not decoded here, unlike
                     ' convertStringBack.
-                    s = strleft(s, i) & lineseparator & strmid(s, i + 2)
+                    s = strleft(s, i) & c & strmid(s, i + 2)
                 End If
             End If
             i += 1
