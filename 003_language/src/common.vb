@@ -181,7 +181,7 @@ Public Module common
     ' When no filter decides, an exclude filter ("-…") lets the name pass and any other filter
     ' rejects it. The filter must not be empty, since filter(0) is read.
     If fixRes = fixUndertermind
-        If filter(0) = "-"c
+        If filter(0) = cutSign
             result = true
         Else
             result = false

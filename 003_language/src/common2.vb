@@ -1,4 +1,5 @@
 Imports std
+Imports stringFilter
 
 Public Module common2
 
@@ -20,10 +21,10 @@ Public Module common2
             Dim s As Integer = 0
             ' strlen(str) is read again on each pass because a replacement can change the length.
             Do While s < strlen(str)
-                For s2 As Integer = 0 To trans.Length - 1
-                    If strsame(str, s, trans(s2).first, 0, vlen.data(s2), carecase) Then
-                        str = strleft(str, s) + trans(s2).second + strright(str, strlen(str) - s - vlen.data(s2))
-                        If strlen(trans(s2).second) > 0 Then s += strlen(trans(s2).second) - 1
+                For i As Integer = 0 To trans.Length - 1
+                    If strsame(str, s, trans(i).first, 0, vlen.data(i), carecase) Then
+                        str = strleft(str, s) + trans(i).second + strright(str, strlen(str) - s - vlen.data(i))
+                        If strlen(trans(i).second) > 0 Then s += strlen(trans(i).second) - 1
                     End If
                 Next
                 s += 1
@@ -56,24 +57,24 @@ Public Module common2
         If isemptystring(seperator) Then
             result.push_back(str)
         Else
-            Dim s2 As Integer = 0
-            Dim stl As Integer = strlen(str)
-            Dim st As Integer
-            Dim ll As Integer = strlen(seperator)
+            Dim lastpos As Integer = 0
+            Dim length As Integer = strlen(str)
+            Dim nextpos As Integer
+            Dim slength As Integer = strlen(seperator)
             Dim j As Integer
             Dim p As Integer
 
             ' Using <= lets a trailing separator, or an empty str, still add a final piece.
-            While s2 <= stl
-                st = stl
-                For j = 0 To ll - 1
-                    p = str.IndexOf(seperator(j), s2)
+            While lastpos <= length
+                nextpos = length
+                For j = 0 To slength - 1
+                    p = str.IndexOf(seperator(j), lastpos)
 
-                    If p < st And p <> -1 Then st = p
+                    If p < nextpos And p <> -1 Then nextpos = p
                 Next
 
-                result.push_back(strmid(str, s2, st - s2))
-                s2 = st + 1
+                result.push_back(strmid(str, lastpos, nextpos - lastpos))
+                lastpos = nextpos + 1
             End While
         End If
 
@@ -91,15 +92,15 @@ Public Module common2
                               Optional careCase As Boolean = False) As Boolean
         Dim result As Boolean = False
         Select Case stringFilter.stringfilter.fixFilter(filter, name, careCase)
-            Case 0
-                ' A result of 0 still counts as a match when the filter starts with "-". Results
-                ' other than 0 and 1 give False.
-                If filter.Chars(0) = "-"c Then
+            Case fixUndertermind
+                ' An undetermined result still counts as a match when the filter starts with "-".
+                ' fixFalse gives False.
+                If filter.Chars(0) = cutSign Then
                     result = True
                 Else
                     result = False
                 End If
-            Case 1
+            Case fixTrue
                 result = True
             Case Else
                 result = False

@@ -97,10 +97,10 @@ Public Module common2
         fixFilter = False
 
         Dim rt As Integer = stringFilter.stringfilter.fixFilter(filter, name, careCase)
-        If rt = 0 Then
+        If rt = fixUndertermind Then
             ' filter must not be empty, since its first char is read. A '-' filter that does not
             ' match returns True, so on its own it admits every name it does not rule out.
-            If filter(0) = "-"c Then
+            If filter(0) = cutSign Then
                 Return True
             Else
                 Return False
