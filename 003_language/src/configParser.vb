@@ -69,7 +69,6 @@ Catch ex As System.IO.IOException
     Return False
 End Try
 
-Dim line As String = ""
 Dim str As String = ""
 Do While sr.EndOfStream = False
     str = sr.ReadLine

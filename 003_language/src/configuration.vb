@@ -156,14 +156,12 @@ Public Class configuration
         Get
             Dim result As std.vector(of String) = Nothing
             Dim pos As std.map(of String, std.vector(of String)).node = Nothing
-            Dim dat As std.vector(of String) = Nothing
             
             if mutex.waitOne
                 pos = config.find(name)
                 ' An unknown name returns Nothing, not an empty vector.
                 if not pos is nothing 
-                    dat = pos.value
-                    copy(of std.vector(of String))(result, dat)
+                    copy(result, pos.value)
                 end if
                 
                 mutex.releaseMutex

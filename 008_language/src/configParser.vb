@@ -62,9 +62,9 @@ Public Class configParser
             node = data.insert(section, New std.map(Of String, String))
         End If
 
-        Dim value1 As std.map(Of String, String) = node.value
+        Dim paras As std.map(Of String, String) = node.value
 
-        value1.insert(key, value)
+        paras.insert(key, value)
     End Function
     ''' <summary>
     ''' open a configuration file
@@ -74,9 +74,7 @@ Public Class configParser
     Public Function open(ByRef fileName As String) As Boolean
         Dim file As StreamReader = Nothing
         Dim section As String = ""
-        Dim key As String = ""
         Dim line As String = ""
-        Dim value As String = ""
 
         ' Only IOException is caught, which covers a missing file or folder; other failures such
         ' as denied access propagate to the caller.
@@ -124,21 +122,21 @@ Public Class configParser
         ' The default is written first so that every miss leaves it in value.
         value = defaultValue
 
-        Dim v As std.map(Of String, std.map(Of String, String)).node = data.find(section)
-        If v Is Nothing Then
+        Dim table As std.map(Of String, std.map(Of String, String)).node = data.find(section)
+        If table Is Nothing Then
             ' A miss is reported through raiseError as well as by returning False.
             raiseError("no section found in configuration, section = " & section & ", key = " & key & ", will use default value [" & Convert.ToString(defaultValue) & "] if available", errorHandle.errorType.application, Chr(0), False, 0)
             Return False
         End If
-        Dim v1 As std.map(Of String, String).node = v.value.find(key)
-        If v1 Is Nothing Then
+        Dim para As std.map(Of String, String).node = table.value.find(key)
+        If para Is Nothing Then
             raiseError("no key found in configuration, section = " & section & ", key = " & key & ", will use default value [" & Convert.ToString(defaultValue) & "] if available", errorHandle.errorType.application, Chr(0), False, 0)
             Return False
         End If
 
         ' The stored string is returned as is; valueT only types the default, and no conversion
         ' takes place.
-        value = v1.value
+        value = para.value
         Return True
     End Function
     ''' <summary>

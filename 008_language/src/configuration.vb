@@ -108,9 +108,9 @@ Public Class configuration
 
         ' The file is opened for reading only, so a read-only file is read as well.
         Dim reader As New StreamReader(New FileStream(filename, FileMode.Open, FileAccess.Read))
+        Dim line As String = Nothing
         Dim first As String = Nothing
         Dim second As String = Nothing
-        Dim third As String = Nothing
         Dim items As vector(Of String) = Nothing
 
         If reader Is Nothing Then
@@ -119,23 +119,22 @@ Public Class configuration
         End If
 
         'capture (begin - end), add to config, capture include, add to config
-        While readline(reader, first, second, third)
-            ' readline fills first with the whole line, second with its key and third with the
-            ' rest. "!begin name" collects the following lines under name.
-            If second = command.begin Then
-                beginToEnd(reader, config(third))
-            ElseIf second = command.include Then
+        While readline(reader, line, first, second)
+            ' "!begin name" collects the following lines under name.
+            If first = command.begin Then
+                beginToEnd(reader, config(second))
+            ElseIf first = command.include Then
                 ' Includes are read recursively under the mutex already held by read.
-                __read(third)
+                __read(second)
             Else
                 ' Any other key gets each stop-char separated token of the rest appended, so "path
                 ' a b" adds "a" and "b" to config("path").
-                items = config(second)
-                copy(first, third)
-                While isemptystring(first) = False
-                    seperate(first, second, third)
-                    items.push_back(second)
-                    copy(first, third)
+                items = config(first)
+                copy(line, second)
+                While isemptystring(line) = False
+                    seperate(line, first, second)
+                    items.push_back(first)
+                    copy(line, second)
                 End While
             End If
         End While
