@@ -73,7 +73,6 @@ public class procEnvHandle
         dim cmdArr as std.vector(of string) = nothing
         dim envvar as std.pair(of string, string) = nothing
         
-        dim newName as string = nothing
         dim newValue as string = nothing
         
         ' Serializes handlers. A trailing line without Lf stays in _lastInput until a later call
@@ -86,7 +85,6 @@ public class procEnvHandle
             _lastInput &= ControlChars.Lf
         end if
 
-        lastIndex = 0
         lastIndex = _lastInput.IndexOf(ControlChars.Lf)
         while lastIndex <> -1
             oneline = strleft(_lastInput, lastIndex)

@@ -129,13 +129,11 @@ public module winapi
     ''' The library handle goes back to the caller, which owns it. Freeing it with freelibrary
     ''' leaves the returned delegate pointing into unloaded code.
     ''' </summary>
-    Public Function loadmethod(byref fileName As string, byref procName as string, byref method as [delegate], byref returnType as Type, byref libHandle As intptr) As Boolean
+    Public Function loadmethod(byref fileName As string, byref procName as string, byref method as [delegate], byref delegateType as Type, byref libHandle As intptr) As Boolean
         On Error Resume Next
         
         dim result as Boolean = false
         dim funcHandle as intptr = intptr.Zero
-        dim assemblybuildr as AssemblyBuilder = nothing
-        dim modulebuildr as ModuleBuilder = nothing
         
         libHandle = loadlibrary(fileName)
         if libHandle = intptr.Zero then
@@ -150,9 +148,7 @@ public module winapi
                 call _errorHandle.raiseError("method no found, procName = " & procName & ", dllName = " & fileName, errorHandle.errorType.critical)
                 result = false
             else
-                ' Here returnType is the delegate type the native pointer is wrapped in, not the
-                ' function's return type.
-                method = GetDelegateForFunctionPointer(funcHandle, returnType)
+                method = GetDelegateForFunctionPointer(funcHandle, delegateType)
                 result = true
             end if
         end if
