@@ -2,7 +2,6 @@ imports System
 imports std
 imports System.IO
 imports Microsoft.Win32.SafeHandles
-imports System.Reflection.Emit
 imports System.Runtime.InteropServices.Marshal
 
 public module winapi
