@@ -631,8 +631,6 @@ Partial Public Module base
     ''' <remarks></remarks>
     <System.Diagnostics.CodeAnalysis.SuppressMessage("Microsoft.Naming", "CA1704")> _
     Public Function kickLeftBlank(ByRef str As String) As Boolean
-        ' This set matches the one in isspace and kickRightBlank, including the ideographic space
-        ' U+3000. The three should stay the same.
         Return kickLeft(str, defaultValue.spaceChars)
     End Function
 
