@@ -44,7 +44,7 @@ Public Module _errorHandle
         If errType = errorHandle.errorType.other Then
             str = errTypeChar
         Else
-            str = errorTypeChar(CInt(errType))
+            str = errorTypeChar(errType)
         End If
 
         str &= seperator
@@ -77,7 +77,7 @@ Public Module _errorHandle
 
                 ' skipErrorType lists type characters to hide from the console or message box; the log
                 ' file still receives those entries.
-                If skipErrorType.IndexOf(errorTypeChar(CInt(errType)).ToString()) = -1 Then
+                If skipErrorType.IndexOf(errorTypeChar(errType).ToString()) = -1 Then
                     'console stream
                     If mode = Global.errorHandle.displayMode.console Then
                         Console.WriteLine(errMsg)

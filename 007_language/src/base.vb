@@ -1621,7 +1621,7 @@ Partial Public Module base
     ''' <remarks></remarks>
     Public Function lendist(ByRef s1 As String, ByRef s2 As String) As Integer
         ' Nothing counts as length 0: "abc" against Nothing gives 3.
-        Return Convert.ToInt32(abs((base.strlen(s1) - base.strlen(s2))))
+        Return abs(base.strlen(s1) - base.strlen(s2))
     End Function
 
     ''' <summary>

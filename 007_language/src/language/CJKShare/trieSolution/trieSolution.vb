@@ -6,7 +6,7 @@ Namespace language.CJKShare.trieSolution
         ''' Maps each UTF-16 code unit to its own value, giving indexes 0 to charCount - 1.
         ''' </summary>
         Public Function charToIndex(ByRef c As Char) As UInteger
-            Return CUInt(Convert.ToInt32(c))
+            Return Convert.ToInt32(c)
         End Function
     End Module
 End Namespace
