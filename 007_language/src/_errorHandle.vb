@@ -53,7 +53,7 @@ Public Module _errorHandle
 
         ' Line layout: type char, time, message, then @file(line):module.method.
         errMsg = str & errMsg
-        errMsg &= ", "
+        errMsg &= seperator
         errMsg &= "@"
         ' File name and line come from PDB symbols; without them a marker is written instead.
         If currentStack.GetFileName = Nothing Then

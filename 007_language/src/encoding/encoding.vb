@@ -17,7 +17,7 @@ Namespace encoding
             If _gb2312 Is Nothing Then
                 ' GetEncoding throws when the code page is unavailable; the field then stays
                 ' Nothing, so the next call tries again.
-                _gb2312 = System.Text.Encoding.GetEncoding("gb2312")
+                _gb2312 = System.Text.Encoding.GetEncoding(name.gb2312)
             End If
             Return _gb2312
         End Function
