@@ -21,7 +21,7 @@ Public Module _errorHandle
     ''' errMsg is ByRef, so the caller's variable receives the fully formatted line.
     ''' </summary>
     Public Sub raiseError(ByVal mode As errorHandle.displayMode, ByRef errMsg As String, Optional ByVal errType As errorHandle.errorType = errorHandle.errorType.information, Optional ByVal errTypeChar As Char = Chr(0), Optional ByVal autologfile As Boolean = False, Optional ByVal additionaljump As Integer = 0)
-        Dim str As String = Nothing
+        Dim prefix As String = Nothing
         Dim buff() As Byte  '编码缓冲区
 
         Dim currentStack As System.Diagnostics.StackFrame = Nothing
@@ -42,17 +42,17 @@ Public Module _errorHandle
         ' other takes the caller's character; every other type indexes errorTypeChar by its value,
         ' so critical (1) gives c.
         If errType = errorHandle.errorType.other Then
-            str = errTypeChar
+            prefix = errTypeChar
         Else
-            str = errorTypeChar(errType)
+            prefix = errorTypeChar(errType)
         End If
 
-        str &= seperator
-        str &= shortTime()
-        str &= seperator
+        prefix &= seperator
+        prefix &= shortTime()
+        prefix &= seperator
 
         ' Line layout: type char, time, message, then @file(line):module.method.
-        errMsg = str & errMsg
+        errMsg = prefix & errMsg
         errMsg &= seperator
         errMsg &= "@"
         ' File name and line come from PDB symbols; without them a marker is written instead.

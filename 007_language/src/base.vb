@@ -377,7 +377,7 @@ Partial Public Module base
     ''' <remarks></remarks>
     Public Function convertString(ByRef src As String, ByRef dst As String) As Boolean
         Dim i As Integer
-        Dim leng As Integer
+        Dim lastIndex As Integer
         Dim c As Char = ChrW(0)
         If src Is Nothing Then
             Return False
@@ -385,8 +385,8 @@ Partial Public Module base
         ' dst is reset, so earlier content is discarded. When src is Nothing, False is returned
         ' and dst is left untouched.
         dst = ""
-        leng = src.Length - 1
-        For i = 0 To leng
+        lastIndex = src.Length - 1
+        For i = 0 To lastIndex
             c = src.Chars(i)
             If c = ControlChars.Tab Then
                 dst &= "\"
@@ -422,15 +422,15 @@ Partial Public Module base
     ''' <remarks></remarks>
     Public Function convertStringBack(ByRef src As String, ByRef dst As String) As Boolean
         Dim i As Integer
-        Dim leng As Integer
+        Dim lastIndex As Integer
         Dim c As Char = ChrW(0)
         If src Is Nothing Then
             Return False
         End If
         dst = ""
-        leng = src.Length - 1
-        For i = 0 To leng
-            If src.Chars(i) = "\"c And i < leng Then
+        lastIndex = src.Length - 1
+        For i = 0 To lastIndex
+            If src.Chars(i) = "\"c And i < lastIndex Then
                 ' Raising i inside the For makes the loop step over the escape letter. Input is
                 ' expected in the form that convertString writes, where every backslash is
                 ' followed by t, r, n, 0 or a backslash. A backslash followed by any other
@@ -879,7 +879,7 @@ Partial Public Module base
 
         Dim r As Object = Nothing
         Dim t As Type = Nothing
-        Dim pmt(-1) As Object
+        Dim arg(-1) As Object
 
         Dim constructors() As Reflection.ConstructorInfo = Nothing
         t = GetType(valueT)
@@ -892,8 +892,8 @@ Partial Public Module base
                 If constructors.Length > 0 Then
                     ' Every constructor parameter gets Nothing. For zero parameters, ReDim to -1
                     ' leaves an empty array.
-                    ReDim pmt(constructors(0).GetParameters.Length - 1)
-                    r = constructors(0).Invoke(pmt)
+                    ReDim arg(constructors(0).GetParameters.Length - 1)
+                    r = constructors(0).Invoke(arg)
                     assert(r IsNot Nothing, "allocate of type " & t.FullName & " failed")
                 Else
                     r = Nothing
@@ -1835,11 +1835,11 @@ Partial Public Module base
         Dim index As Integer = 0
         Dim rsize As Double = input
         Dim dotIndex As Integer
-        Static szs() As String = {"B", "KB", "MB", "GB", "TB"}
+        Static units() As String = {"B", "KB", "MB", "GB", "TB"}
 
         ' The loop divides only while the value is strictly above 1024, so 1024 stays "1024B". It
         ' stops at TB, so larger sizes are shown as many TB.
-        While rsize > 1024 AndAlso index < szs.Length - 1
+        While rsize > 1024 AndAlso index < units.Length - 1
             rsize /= 1024
             index += 1
         End While
@@ -1853,7 +1853,7 @@ Partial Public Module base
         If dotIndex <> -1 Then
             memorySizeDisplay = strleft(memorySizeDisplay, dotIndex + 3)
         End If
-        memorySizeDisplay &= szs(index)
+        memorySizeDisplay &= units(index)
 
         ' Only the first two characters of the separator are used, as the open and close marks
         ' around the raw byte count. With the default "{}", 1536 gives "1.5KB {1536}". A separator

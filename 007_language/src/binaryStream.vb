@@ -64,7 +64,7 @@ Public Class binaryStream
 #Region "读取"
     Overloads Overrides Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer
         Dim b As Byte
-        Dim re As Integer = 0
+        Dim readCount As Integer = 0
         If Me.CanRead Then
             Dim i As Integer
             If buffer.Length < count Then
@@ -78,12 +78,12 @@ Public Class binaryStream
                 FileGet(Me.filepoint, b, Me.offset + i + 1)
                 buffer(offset + i) = b
             Next
-            re = i
-            Me.offset += re
+            readCount = i
+            Me.offset += readCount
         Else
-            re = 0
+            readCount = 0
         End If
-        Return re
+        Return readCount
     End Function
 #End Region
 
