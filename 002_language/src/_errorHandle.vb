@@ -17,24 +17,24 @@ Public Module _errorHandle
     Public Sub raiseError(ByVal mode As errorHandle.displayMode, ByRef errMsg As String, Optional ByVal errType As errorHandle.errorType = errorType.information, Optional ByVal errTypeChar As Char = Chr(0), Optional ByVal autologfile As Boolean = False, Optional ByVal additionaljump As Integer = 0)
 
         Dim log As Byte()
-        Dim preffix As String = Nothing
+        Dim prefix As String = Nothing
 
         ' errorTypeChar holds one letter per enum value in order, and "other" has none, so the
         ' caller's letter is used instead.
         If errType = errorHandle.errorType.other Then
-            preffix = errTypeChar
+            prefix = errTypeChar
         Else
-            preffix = errorTypeChar(errType)
+            prefix = errorTypeChar(errType)
         End If
 
         ' The type letter is read before the time is appended, so skipErrorType matches on it
         ' alone.
-        Dim typeChar As Char = preffix(0)
+        Dim typeChar As Char = prefix(0)
 
         ' For information this gives "i, " & shortTime() & ", " ahead of the message.
-        preffix &= seperator & shortTime() & seperator
+        prefix &= seperator & shortTime() & seperator
 
-        errMsg = preffix & errMsg
+        errMsg = prefix & errMsg
         errMsg &= seperator
         errMsg &= "@"
         errMsg &= "##CANNOTTRACE##"

@@ -111,19 +111,19 @@ Public Class bytes
 
     Public Overloads Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
         Dim i As System.Int32
-        Dim l As System.Int32
-        Dim t As bytes = Nothing
-        t = obj
+        Dim minLen As System.Int32
+        Dim right As bytes = Nothing
+        right = obj
 
         ' Bytes are compared over the common prefix; if they all match, the shorter buffer sorts
         ' first, e.g. {1,2} against {1,2,3} gives -1.
-        l = min(size, t.size)
+        minLen = min(size, right.size)
 
-        For i = 0 To l - 1
-            If Me.at(i) <> t.at(i) Then Exit For
+        For i = 0 To minLen - 1
+            If Me.at(i) <> right.at(i) Then Exit For
         Next
         ' Returns the byte difference, e.g. 5 against 3 gives 2.
-        If i < l Then Return Convert.ToInt32(Me.at(i)) - Convert.ToInt32(t.at(i))
-        Return Me.size - t.size
+        If i < minLen Then Return Convert.ToInt32(Me.at(i)) - Convert.ToInt32(right.at(i))
+        Return Me.size - right.size
     End Function
 End Class

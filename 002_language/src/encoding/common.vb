@@ -250,14 +250,14 @@ Public Module common
     End Function
 
     Friend Function signing8(Of t)(ByRef v As t) As Int32
-        Dim i As Int32 = v.GetHashCode
-        ' For non-negative i this swaps the two 16-bit halves, e.g. &H00010002 becomes &H00020001.
-        ' For negative i the right shift copies the sign bit, so the result is a sum rather than a
-        ' swap. The sum is taken in Int64 and wraps as Int32 addition would, so a negative i whose
+        Dim hash As Int32 = v.GetHashCode
+        ' For non-negative hash this swaps the two 16-bit halves, e.g. &H00010002 becomes &H00020001.
+        ' For negative hash the right shift copies the sign bit, so the result is a sum rather than a
+        ' swap. The sum is taken in Int64 and wraps as Int32 addition would, so a negative hash whose
         ' low half is &H8000 gives &H7FFFxxxx instead of an overflow.
-        Dim sum As Int64 = CLng(i >> 16) + (i << 16)
-        i = CInt(If(sum < Int32.MinValue, sum + &H100000000L, sum))
-        Return i
+        Dim sum As Int64 = CLng(hash >> 16) + (hash << 16)
+        hash = CInt(If(sum < Int32.MinValue, sum + &H100000000L, sum))
+        Return hash
     End Function
 
     ''' <summary>
@@ -424,10 +424,10 @@ Public Module common
     Public Function millisecondsToTicks(ByVal ms As Int32) As Int64
         ' Widened to Int64 before the multiply so it cannot overflow, e.g. 1500 ms gives 15000000
         ' ticks.
-        Dim t As Int64 = ms
-        t *= 10000
+        Dim ticks As Int64 = ms
+        ticks *= 10000
 
-        Return t
+        Return ticks
     End Function
 
     Public Function millisecondsToSeconds(ByVal ms As Int32) As Int32
@@ -637,11 +637,11 @@ Public Module common
     Private Function isCloneable(Of valueT)(ByRef this As valueT) As Boolean
         If (Not this Is Nothing) Then
             Dim found As Boolean = False
-            Dim res As System.Collections.IEnumerator = this.GetType().GetInterfaces.GetEnumerator
-            While res.MoveNext
+            Dim interfaces As System.Collections.IEnumerator = this.GetType().GetInterfaces.GetEnumerator
+            While interfaces.MoveNext
                 ' Matches on the simple interface name only, so any interface named ICloneable
                 ' counts.
-                If (CType(res.Current, System.Type).Name = "ICloneable") Then
+                If (CType(interfaces.Current, System.Type).Name = "ICloneable") Then
                     found = True
                     Exit While
                 End If
@@ -834,11 +834,11 @@ Public Module common
     End Function
 
     Public Function syncStream(ByRef source As System.IO.Stream, ByRef dest As System.IO.Stream, ByVal length As Int64) As Int64
-        Dim t As bytes = Nothing
+        Dim buff As bytes = Nothing
 
-        If (readStream(source, t)) Then
-            If (writeStream(dest, t)) Then
-                Return t.size
+        If (readStream(source, buff)) Then
+            If (writeStream(dest, buff)) Then
+                Return buff.size
             Else
                 Return -1
             End If
@@ -862,7 +862,7 @@ Public Module common
         End If
 
         ' The buffer is sized to the whole stream length, which must fit in Int32.
-        buff.size = CType(stream.Length, Int32)
+        buff.size = stream.Length
 
 
         Return stream.Read(buff.data, 0, stream.Length)
