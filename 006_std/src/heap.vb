@@ -147,7 +147,7 @@ Partial Public Class heap(Of valueType As IComparable)
     Public Function pop(ByRef value As valueType) As Integer
         Dim tail As valueType = Nothing
         If Me.empty() Then
-            Return heap(Of valueType).npos
+            Return npos
         End If
         value = Me._data(head)
         ' The last element refills the root and is then sifted down.
