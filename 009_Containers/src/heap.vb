@@ -178,7 +178,7 @@ Public Class heap(Of valueType As IComparable)
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function take(ByVal index As Integer, ByRef value As valueType) As Boolean
-        Return _data.TryTake(index, value)
+        Return _data.take(index, value)
     End Function
     ''' <summary>
     ''' 跳转到下一个索引

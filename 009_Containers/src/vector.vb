@@ -12,7 +12,7 @@ Public Class vector(Of valueType)
 #End Region
 
 #Region "Internal methods"
-    Friend Function IsFull() As Boolean
+    Friend Function full() As Boolean
         If isdebugmode() Then
             assert(_size <= _data.Length, "_size > _data.length() in Containers.vector")
         End If
@@ -43,7 +43,7 @@ Public Class vector(Of valueType)
         Return (_size = 0)
     End Function
     Public Function push_back(ByRef value As valueType) As Boolean
-        If IsFull() Then
+        If full() Then
             ' An array cleared to zero length cannot be doubled, so it restarts at one slot.
             If _data.Length = 0 Then
                 ReDim _data(0)
@@ -96,15 +96,15 @@ Public Class vector(Of valueType)
         Get
             Dim v As valueType
             ' An index outside 0 to _size - 1 yields Nothing instead of throwing.
-            TryTake(index, v)
+            take(index, v)
             Return v
         End Get
         Set(ByVal value As valueType)
-            Assign(index, value)
+            Me.[set](index, value)
         End Set
     End Property
     'Reliable
-    Public Function TryTake(ByVal index As Int32, ByRef value As valueType) As Boolean
+    Public Function take(ByVal index As Int32, ByRef value As valueType) As Boolean
         On Error Resume Next
         If availableIndex(index) Then
             value = _data(index)
@@ -114,8 +114,8 @@ Public Class vector(Of valueType)
         Return False
     End Function
     'Unreliable
-    Public Function Assign(ByVal index As Int32, ByRef value As valueType) As Boolean
-        ' An index outside the live range is ignored and gives False. Assign never grows the vector.
+    Public Function [set](ByVal index As Int32, ByRef value As valueType) As Boolean
+        ' An index outside the live range is ignored and gives False. [set] never grows the vector.
         If availableIndex(index) Then
             copy(_data(index), value)
             Return True
