@@ -110,8 +110,7 @@ Public Class map(Of keyType As IComparable, valueType)
     ''' <param name="value"></param>
     ''' <remarks></remarks>
     Public Overloads Function insert(ByRef key As keyType, ByRef value As valueType) As node
-        Dim n As New node(key, value)
-        Dim baseNode As xtree(Of keyType).TreeNode = n
+        Dim baseNode As xtree(Of keyType).TreeNode = New node(key, value)
         Return DirectCast(insert(baseNode), node)
     End Function
 

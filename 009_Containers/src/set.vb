@@ -77,8 +77,7 @@ Public Class [set](Of keyType As IComparable)
     Public Function insert(ByRef key As keyType) As node
         ' The key is copied into a new node before insertion. The node returned comes from the
         ' base insert.
-        Dim n As New node(key)
-        Dim baseNode As xtree(Of keyType).TreeNode = n
+        Dim baseNode As xtree(Of keyType).TreeNode = New node(key)
         Return DirectCast(MyBase.insert(baseNode), node)
     End Function
 
