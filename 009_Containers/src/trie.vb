@@ -94,35 +94,35 @@ Public Class trie(Of keyT As IConvertible, valueT)
         Dim i As Integer
         Dim index As Integer
         '寻找的节点
-        Dim n As node = Nothing
-        Dim c As node
-        c = root
+        Dim lastValued As node = Nothing
+        Dim iterator As node
+        iterator = root
         ' An empty key runs no step, so the plain search returns root and findfront returns
         ' Nothing.
         For i = 0 To k.Length - 1
-            If c Is Nothing Then Exit For
+            If iterator Is Nothing Then Exit For
             index = CInt(keyToIndex(k(i)))
             ' Without autoInsert or findfront, the search steps into the empty slot and gets
             ' Nothing. That ends the loop and returns Nothing.
-            If c.child(index) Is Nothing Then
+            If iterator.child(index) Is Nothing Then
                 If autoInsert Then
-                    c.child(index) = New node(childCount)
-                    c.child(index)._length = i + 1
+                    iterator.child(index) = New node(childCount)
+                    iterator.child(index)._length = i + 1
                 ElseIf findfront Then
                     Exit For
                 End If
             End If
-            c = c.child(index)
+            iterator = iterator.child(index)
             '如果有有效的值
-            If c IsNot Nothing AndAlso c.hasValue Then
-                n = c
+            If iterator IsNot Nothing AndAlso iterator.hasValue Then
+                lastValued = iterator
                 If findfrontAction IsNot Nothing Then
-                    findfrontAction.Invoke(n)
+                    findfrontAction.Invoke(lastValued)
                 End If
             End If
         Next i
-        If findfront Then Return n
-        Return c
+        If findfront Then Return lastValued
+        Return iterator
     End Function
 
     ''' <summary>
