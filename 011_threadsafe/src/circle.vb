@@ -106,10 +106,10 @@ Public Class circle(Of t)
     ''' <remarks>スレッドセーフ</remarks>
     Public Overloads Function empty() As Boolean
         assert(_mutex.WaitOne(), "_mutex.WaitOne() returns false.")
-        Dim m As Boolean
-        m = MyBase.empty()
+        Dim isEmpty As Boolean
+        isEmpty = MyBase.empty()
         _mutex.ReleaseMutex()
-        Return m
+        Return isEmpty
     End Function
 
 
