@@ -37,7 +37,6 @@ Public Class easyIME
 
     Function any2pron(ByRef s As String) As String
     Dim res As String = ""
-    Dim prons As String = ""
     Dim pos As std.trie(Of Byte, String).node = Nothing
 
     ' Before initial is called, the result is "". s is ByRef and is consumed, so the caller's
