@@ -183,7 +183,7 @@ Public Class configuration
     End Function
     
     Function first(ByRef name As String, Optional ByRef defaultValue As String = "") as String
-    Dim res As std.vector(of String) = Nothing
+    Dim items As std.vector(of String) = Nothing
     Dim result As String = Nothing
     Dim pos As std.map(of String, std.vector(of String)).node = Nothing
     
@@ -191,9 +191,9 @@ Public Class configuration
         pos = config.find(name)
         ' The default is also returned when the name exists but has no values.
         If pos IsNot Nothing
-            res = pos.value
-            if res.size > 0 
-                result = res.data(0)
+            items = pos.value
+            if items.size > 0 
+                result = items.data(0)
             Else
                 result = defaultValue
             End If
