@@ -12,7 +12,7 @@ Namespace language.CJKShare
         Public Sub initial(ByRef dict As String)
             Dim file As StreamReader = Nothing
             Dim oneline As String = Nothing
-            Dim result As vector(Of String) = Nothing
+            Dim entity As vector(Of String) = Nothing
 
             ' Each call builds a new trie, discarding entries from any earlier dictionary.
             trie = New std.trie(Of Byte, String)(language.trieSolution.charCount, AddressOf language.trieSolution.byteToIndex)
@@ -24,9 +24,9 @@ Namespace language.CJKShare
                 oneline = file.ReadLine()
                 ' Each line must be word TAB pronunciation; lines with any other field count are
                 ' skipped.
-                strsepar(oneline, vbTab, result)
-                If result.size = 2 Then
-                    trie.insert(encoding.encoding.unicode().GetBytes(result(0)), result(1))
+                strsepar(oneline, vbTab, entity)
+                If entity.size = 2 Then
+                    trie.insert(encoding.encoding.unicode().GetBytes(entity(0)), entity(1))
                 End If
             End While
 
