@@ -6,7 +6,7 @@ Public Interface dataInter
     ''' command runs.
     ''' </summary>
     Delegate Sub fillDataParameters(ByRef parameters As IDataParameterCollection)
-    Function connect(ByRef s As String) As Boolean
+    Function connect(ByRef connectionString As String) As Boolean
     Function connect(ByRef config As configParser) As Boolean
     Function connect() As Boolean
     Function query(ByRef cmd As String, ByRef dataTable As DataTable) As Boolean

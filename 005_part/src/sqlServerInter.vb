@@ -312,12 +312,12 @@ Implements dataInter
         End If
     End Sub
 
-    Function connect(ByRef s As String) As Boolean Implements dataInter.connect
+    Function connect(ByRef connectionString As String) As Boolean Implements dataInter.connect
 
         On Error Resume Next
 
-        If isemptystring(s) = False Then
-            _conn.ConnectionString = s
+        If isemptystring(connectionString) = False Then
+            _conn.ConnectionString = connectionString
             connect = connect()
         Else
             connect = False
