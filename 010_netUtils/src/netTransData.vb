@@ -186,7 +186,7 @@ Public Class netTransData
         '   copy data to buff, begin at start, leave indicate char( 0 )
         '   now start indicate end of data , size indicate the size of this data + size + 1
         Dim cnt As Integer
-        Dim img As bytes = New bytes()
+        Dim escaped As bytes = New bytes()
 
 
         If buff Is Nothing Then
@@ -199,11 +199,11 @@ Public Class netTransData
         size = start
 
         For cnt = 0 To _field.size - 1
-            img.copy(_field.data(cnt))
-            convertBytes(img)
-            ReDim Preserve buff(size + img.size)
-            Array.Copy(img.data, 0, buff, size, img.size)
-            size += img.size
+            escaped.copy(_field.data(cnt))
+            convertBytes(escaped)
+            ReDim Preserve buff(size + escaped.size)
+            Array.Copy(escaped.data, 0, buff, size, escaped.size)
+            size += escaped.size
             buff(size) = stopChar
             size += 1
 

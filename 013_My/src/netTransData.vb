@@ -159,19 +159,19 @@ Public Class netTransData
     ''' Example: fields "A" and {0} written from 0 give {65, 0, 255, 0, 0}, size 5.
     ''' </summary>
     Public Function export(ByRef buff() As Byte, ByRef start As Integer, ByRef size As Integer) As Boolean
-        Dim result As bytes = New bytes
+        Dim escaped As bytes = New bytes
         If buff Is Nothing Then
             ReDim Preserve buff(start - 1)
         End If
         size = start
         Dim i As Integer
         For i = 0 To _field.size - 1
-            result.copy(_field.data(i))
-            convertBytes(result)
-            ' The upper bound size + result.size leaves one slot for the separator byte.
-            ReDim Preserve buff(size + result.size)
-            Array.Copy(result.data, 0, buff, size, result.size)
-            size = size + result.size
+            escaped.copy(_field.data(i))
+            convertBytes(escaped)
+            ' The upper bound size + escaped.size leaves one slot for the separator byte.
+            ReDim Preserve buff(size + escaped.size)
+            Array.Copy(escaped.data, 0, buff, size, escaped.size)
+            size = size + escaped.size
             buff(size) = stopChar
             size = size + 1
         Next
