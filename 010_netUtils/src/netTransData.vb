@@ -287,7 +287,7 @@ Public Class netTransData
         Dim cnt As Integer
 
         Dim buff As bytes = Nothing
-        Dim tstr As String = Nothing
+        Dim text As String = Nothing
         Dim singleLength As Integer
         ' calc the single length
         If _field.size < 2 Then
@@ -300,10 +300,10 @@ Public Class netTransData
 
         For cnt = 0 To _field.size - 1
             buff = take(cnt)
-            convertString(Encoding.Unicode.GetString(buff.data, 0, min(buff.size, singleLength)), tstr)
+            convertString(Encoding.Unicode.GetString(buff.data, 0, min(buff.size, singleLength)), text)
             display += "...|"
 
-            display += "{" + buff.size.ToString() + "}" + tstr
+            display += "{" + buff.size.ToString() + "}" + text
         Next
 
         Return display
