@@ -14,7 +14,6 @@ Namespace tcpTransBase
 
 
         Private Function fixLengthString(ByRef str As String, ByVal length As Integer) As String
-            fixLengthString = Nothing
             If str Is Nothing Then
                 fixLengthString = Nothing
             ElseIf str.Length < length Then
@@ -108,10 +107,10 @@ Namespace tcpTransBase
                 Do While cnt < size
                     Try
 
-                        Dim rSize As Integer = stream.Read(buff, cnt, size - cnt)
+                        Dim bytesRead As Integer = stream.Read(buff, cnt, size - cnt)
                         ' 0 means the peer has closed the connection
-                        If rSize = 0 Then Return False
-                        cnt += rSize
+                        If bytesRead = 0 Then Return False
+                        cnt += bytesRead
                     Catch ex As Exception
                         readStream = False
                         If ticksToMilliseconds(Now.Ticks) - startTime < holdTime Then
