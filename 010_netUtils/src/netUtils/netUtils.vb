@@ -81,7 +81,7 @@ Namespace netUtils
 
 
             request.KeepAlive = True
-            request.UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.2; WOW64; SV1; InfoPath.2; .NET CLR 2.0.50727; MS-RTC LM 8; .NET CLR 3.0.04506.30)"
+            request.UserAgent = navigator.userAgent.ie6InWS2003
 
             response = DirectCast(request.GetResponse(), HttpWebResponse)
 
