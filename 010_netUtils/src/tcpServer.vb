@@ -156,8 +156,7 @@ Public Class tcpServer
 
 
     Friend Sub createHandle(ByVal client As Object)
-        Dim handle As talkHandle = Nothing
-        handle = New talkHandle
+        Dim handle As New talkHandle
         handle.client = CType(client, TcpClient)
         handle.caller = Me
 

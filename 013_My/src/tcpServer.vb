@@ -260,21 +260,20 @@ Public Class tcpServer
     ''' </summary>
     Protected Friend Sub createHandle(ByVal acceptedClient As Object)
         Dim client As TcpClient = CType(acceptedClient, TcpClient)
-        Dim handle As talkHandle = Nothing
-        Dim st As Long = ticksToMilliseconds(Now.Ticks)
+        Dim idleSince As Long = ticksToMilliseconds(Now.Ticks)
         Dim firstconnect As Boolean = True
-        handle = New talkHandle
+        Dim handle As New talkHandle
         handle._client = client
         handle._caller = Me
         While Not _extsignal
             If handle.__receive(False) Then
-                st = ticksToMilliseconds(Now.Ticks)
+                idleSince = ticksToMilliseconds(Now.Ticks)
                 RaiseEvent receiveEx(handle, firstconnect)
                 RaiseEvent receive(handle)
                 firstconnect = False
             Else
                 sleep(defaultWaitTime)
-                If Not handle._client.Client.Connected OrElse ticksToMilliseconds(Now.Ticks) - st > livetime Then Exit While
+                If Not handle._client.Client.Connected OrElse ticksToMilliseconds(Now.Ticks) - idleSince > livetime Then Exit While
             End If
         End While
         handle.reset()
