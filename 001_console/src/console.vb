@@ -103,7 +103,7 @@ Public Class outmgr(Of c As Windows.Forms.Control)
 
 
             Dim font_family As String = Me.env.getenv(defenvname.fontfamily)
-            Dim font_size As Single = 9
+            Dim font_size As Single = defenvvalue.fontsize
             font_size = System.Convert.ToSingle(Me.env.getenv(defenvname.fontsize))
 
             tempfont = New System.Drawing.Font(font_family, font_size)
