@@ -9,8 +9,7 @@ Public Class envmgr
     ''' </summary>
     Protected friend _env As New map(Of String, String)
     Public Function getenv(ByRef name As String) As String
-        Dim node As map(Of String, String).node = Nothing
-        node = _env.find(name)
+        Dim node As map(Of String, String).node = _env.find(name)
         If (Not node Is Nothing) Then
             Return node.value()
         Else

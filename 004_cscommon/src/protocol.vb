@@ -141,8 +141,7 @@ Public Class protocol
             index = index + 1
             Return (False)
         Else
-            Dim inputline As String = Nothing
-            inputline = rawdata.take(Of String)(index)
+            Dim inputline As String = rawdata.take(Of String)(index)
             Dim ok As Boolean = depackline(inputline, s1, s2)
             assert(ok, "server sends data with different protocol.")
 
