@@ -214,11 +214,7 @@ Public Class protocol
     Protected Friend Shared Function getNextTransData(ByRef rawdata As netTransData, _
                                                 ByRef cmd As String, ByRef props As vector(Of pair(Of String, String)), _
                                                 ByRef index As Integer) As Boolean
-        If depack(rawdata, index, cmd, props) Then
-            Return (True)
-        Else
-            Return (False)
-        End If
+        Return depack(rawdata, index, cmd, props)
     End Function
 
     Public Delegate Function eventHandleFunction(ByRef cmd As String, _
