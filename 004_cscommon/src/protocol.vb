@@ -341,14 +341,14 @@ Public Class protocol
                     includeAlt = True
                     i = i + strlen(specialKeys.alt) - 1
                 ElseIf strmid(input, i, 1) = "[" Then
-                    Dim index2 As Integer
+                    Dim closeIndex As Integer
 
-                    index2 = input.IndexOf("]"c, i + 1)
+                    closeIndex = input.IndexOf("]"c, i + 1)
                     ' Only exactly one character between the brackets sets the key; otherwise
                     ' keyOrd stays 0.
-                    If (index2 <> -1) AndAlso (index2 - i - 1 = 1) Then
-                        keyOrd = Convert.ToInt32(strmid(input, i + 1, index2 - i - 1)(0))
-                        i = index2
+                    If (closeIndex <> -1) AndAlso (closeIndex - i - 1 = 1) Then
+                        keyOrd = Convert.ToInt32(strmid(input, i + 1, closeIndex - i - 1)(0))
+                        i = closeIndex
                     End If
                 Else
                     ' Any unrecognised character rejects the whole string, and e stays Nothing.
@@ -381,17 +381,17 @@ Public Class protocol
 
         Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
             ' obj must be an IPAddress; anything else throws InvalidCastException.
-            Dim tip As protocol.IPAddress = DirectCast(obj, IPAddress)
+            Dim other As protocol.IPAddress = DirectCast(obj, IPAddress)
             Dim result As Integer
 
             ' Orders by address, then by port. Address is lowercased on set, so host names that
             ' differ only in case compare equal.
-            result = _address.CompareTo(tip._address)
+            result = _address.CompareTo(other._address)
             If (result <> 0) Then
                 Return (result)
             End If
 
-            Return (_port.CompareTo(tip._port))
+            Return (_port.CompareTo(other._port))
         End Function
 
         ''' <summary>
